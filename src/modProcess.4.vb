@@ -1,0 +1,296 @@
+Partial Module modProcess
+
+#Region "Function for Create BP"
+    ''' <summary>
+    ''' Makes sure a supplier with this code exists. Returns RTN_SUCCESS if it already existed or
+    ''' was added, otherwise RTN_ERROR with the reason in sErrDesc.
+    ''' </summary>
+    Public Function CreateBP(ByVal sBPCode As String, ByRef sBPName As String, ByRef sErrDesc As String) As Long
+        Dim sFuncName As String = "CreateBP()"
+        Dim oBP As SAPbobsCOM.BusinessPartners = Nothing
+        Dim lRetcode As Long
+        Dim sSql As String = String.Empty
+        Dim iErr As Long
+        Dim sCardName As String = String.Empty
+
+        Try
+            If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Starting Function", sFuncName)
+
+            oBP = p_oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oBusinessPartners)
+
+            If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Customer Code : " & sBPCode & ". Customer Name : " & sBPName, sFuncName)
+
+            ' An existing partner is left unchanged. Its name is not updated and the call still
+            ' succeeds.
+            If Not oBP.GetByKey(sBPCode) Then
+                If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("BP not exist in SAP", sFuncName)
+
+                ' The code is stored in upper case, while the lookup above used the code as
+                ' passed.
+                oBP.CardCode = sBPCode.ToUpper
+                oBP.CardName = sBPName
+                oBP.CardType = SAPbobsCOM.BoCardTypes.cSupplier
+                If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Adding BP.", sFuncName)
+
+                lRetcode = oBP.Add()
+
+                If lRetcode <> 0 Then
+                    p_oCompany.GetLastError(iErr, sErrDesc)
+
+                    If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Adding BP failed.", sFuncName)
+                    ' Throwing sends control to the Catch, which logs the error and returns
+                    ' RTN_ERROR. sErrDesc still holds the DI API message.
+                    Throw New ArgumentException(sErrDesc)
+
+                Else
+                    p_oCompany.GetNewObjectCode(sBPCode)
+
+                    If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Completed with SUCCESS.", sFuncName)
+
+                End If
+            End If
+
+            If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Completed with SUCCESS.", sFuncName)
+
+            CreateBP = RTN_SUCCESS
+
+
+        Catch ex As Exception
+            sErrDesc = ex.Message
+            Call WriteToLogFile(sErrDesc, sFuncName)
+            If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile("Function completed with ERROR:" & sErrDesc, sFuncName)
+            CreateBP = RTN_ERROR
+        Finally
+            oBP = Nothing
+        End Try
+    End Function
+
+#End Region
+
+#Region "Function for Create Credit Note"
+
+    ''' <summary>
+    ''' Builds an A/P credit note from the invoice named in the staging row at oDv(iLine). Column 0
+    ''' is the staging ID. The staging row is set to SUCCESS with the credit note number, or to FAIL
+    ''' with the error text, and RTN_SUCCESS or RTN_ERROR is returned.
+    ''' </summary>
+    Private Function CreateCreditNote(ByVal oDv As DataView, ByVal iLine As Integer, ByRef sErrDesc As String) As Long
+        Dim iLoop As Integer
+        Dim sFuncName As String = "CreateCreditNote"
+        Dim sHeaderID As String = String.Empty
+        Dim iIncoming As Integer
+        Dim oRs As SAPbobsCOM.Recordset
+        Dim sSQL As String = String.Empty
+
+        Dim sInvNo2 As String = String.Empty
+        Dim sPassportNo As String = String.Empty
+        Dim oDs As New DataSet
+        Dim dDocDate As Date
+        Dim oDoc As SAPbobsCOM.Documents
+        iLoop = 1
+
+        dDocDate = Today.Date
+
+        Try
+            If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Starting Function", sFuncName)
+
+            sHeaderID = oDv(iLine)(0).ToString.Trim
+            ' Column 5 is an optional document date. Empty keeps today's date, and CDate parses
+            ' text in the current culture.
+            If oDv(iLine)(5).ToString.Trim <> String.Empty Then dDocDate = CDate(oDv(iLine)(5).ToString.Trim)
+
+            If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Processing datas based on id no " & sHeaderID, sFuncName)
+
+            sSQL = "SELECT ""A/P Invoice No2"",passportno,new_passport_no" & _
+                    " FROM public." & p_oCompDef.sTableLoad & _
+                    "  WHERE ID = '" & sHeaderID.Replace("'", "''") & "'"
+
+            If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Executing SQL into Dataset" & sSQL, sFuncName)
+
+            oDs = GetDataSet(sSQL)
+
+            ' With no staging row the passport stays empty, so a missing ID is reported as a
+            ' missing passport number.
+            If oDs.Tables(0).Rows.Count > 0 Then
+                sInvNo2 = oDs.Tables(0).Rows(0).Item(0).ToString
+                sPassportNo = oDs.Tables(0).Rows(0).Item(1).ToString
+            End If
+            If sPassportNo = "" Then
+                sErrDesc = "Passport number is mandatory.Please check the passport number in table"
+                Throw New ArgumentException(sErrDesc)
+            End If
+
+            If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Creating A/p Credit Memo Object", sFuncName)
+
+            oDoc = p_oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oPurchaseCreditNotes)
+
+
+            ' The join returns one row per invoice line, with the header fields repeated on every
+            ' row. The passport filter means a wrong invoice number or passport gives no rows and
+            ' the else branch fails the staging row.
+            sSQL = "SELECT * FROM ""OPCH"" A INNER JOIN ""PCH1"" B ON B.""DocEntry"" = A.""DocEntry"" " & _
+                   "WHERE A.""DocNum"" = '" & sInvNo2.Replace("'", "''") & "' AND ""U_PASSPORTNO"" = '" & sPassportNo.Replace("'", "''") & "'"
+
+            If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName)
+
+            oRs = p_oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+
+            oRs.DoQuery(sSQL)
+
+            ' BoF and EoF are both true only when the query returned no rows.
+            If Not (oRs.BoF And oRs.EoF) Then
+                oRs.MoveFirst()
+
+                oDoc.CardCode = oRs.Fields.Item("CardCode").Value
+                oDoc.NumAtCard = oRs.Fields.Item("NumAtCard").Value
+                oDoc.DocDate = dDocDate
+                ' Header user fields are taken from the first joined row. Each name must exist as
+                ' a user field on both the invoice and the credit note.
+                oDoc.UserFields.Fields.Item("U_MERCHANT_ID").Value = oRs.Fields.Item("U_MERCHANT_ID").Value
+                oDoc.UserFields.Fields.Item("U_AE_PAYMENTTYPE").Value = oRs.Fields.Item("U_AE_PAYMENTTYPE").Value
+                oDoc.UserFields.Fields.Item("U_SUMMONSID").Value = oRs.Fields.Item("U_SUMMONSID").Value
+                oDoc.UserFields.Fields.Item("U_SUMMONTYPE").Value = oRs.Fields.Item("U_SUMMONTYPE").Value
+                oDoc.UserFields.Fields.Item("U_OFFENCEDATE").Value = oRs.Fields.Item("U_OFFENCEDATE").Value
+                oDoc.UserFields.Fields.Item("U_OFFENDERNAME").Value = oRs.Fields.Item("U_OFFENDERNAME").Value
+                oDoc.UserFields.Fields.Item("U_OFFENDERIC").Value = oRs.Fields.Item("U_OFFENDERIC").Value
+                oDoc.UserFields.Fields.Item("U_VEHICLENO").Value = oRs.Fields.Item("U_VEHICLENO").Value
+                oDoc.UserFields.Fields.Item("U_LAWCODE2").Value = oRs.Fields.Item("U_LAWCODE2").Value
+                oDoc.UserFields.Fields.Item("U_LAWCODE3").Value = oRs.Fields.Item("U_LAWCODE3").Value
+                oDoc.UserFields.Fields.Item("U_JPJREVCODE").Value = oRs.Fields.Item("U_JPJREVCODE").Value
+                oDoc.UserFields.Fields.Item("U_REPLACETYPE").Value = oRs.Fields.Item("U_REPLACETYPE").Value
+                oDoc.UserFields.Fields.Item("U_USERID").Value = oRs.Fields.Item("U_USERID").Value
+                oDoc.UserFields.Fields.Item("U_IDNO").Value = oRs.Fields.Item("U_IDNO").Value
+                oDoc.UserFields.Fields.Item("U_COMPNO").Value = oRs.Fields.Item("U_COMPNO").Value
+                oDoc.UserFields.Fields.Item("U_ACCOUNTNO").Value = oRs.Fields.Item("U_ACCOUNTNO").Value
+                oDoc.UserFields.Fields.Item("U_BILLDATE").Value = oRs.Fields.Item("U_BILLDATE").Value
+                oDoc.UserFields.Fields.Item("U_CARREGNO").Value = oRs.Fields.Item("U_CARREGNO").Value
+                oDoc.UserFields.Fields.Item("U_PREPAIDACCTNO").Value = oRs.Fields.Item("U_PREPAIDACCTNO").Value
+                oDoc.UserFields.Fields.Item("U_LICENSECLASS").Value = oRs.Fields.Item("U_LICENSECLASS").Value
+                oDoc.UserFields.Fields.Item("U_REVENUECODE").Value = oRs.Fields.Item("U_REVENUECODE").Value
+                oDoc.UserFields.Fields.Item("U_VEHOWNERNAME").Value = oRs.Fields.Item("U_VEHOWNERNAME").Value
+                oDoc.UserFields.Fields.Item("U_EMPICNO").Value = oRs.Fields.Item("U_EMPICNO").Value
+                oDoc.UserFields.Fields.Item("U_EMPNAME").Value = oRs.Fields.Item("U_EMPNAME").Value
+                oDoc.UserFields.Fields.Item("U_PASSPORTNO").Value = oRs.Fields.Item("U_PASSPORTNO").Value
+                oDoc.UserFields.Fields.Item("U_APPLICANTNAME").Value = oRs.Fields.Item("U_APPLICANTNAME").Value
+                oDoc.UserFields.Fields.Item("U_SECTOR").Value = oRs.Fields.Item("U_SECTOR").Value
+                oDoc.UserFields.Fields.Item("U_PRINTSTATUS").Value = oRs.Fields.Item("U_PRINTSTATUS").Value
+                oDoc.UserFields.Fields.Item("U_AGCODE").Value = oRs.Fields.Item("U_AGCODE").Value
+                oDoc.UserFields.Fields.Item("U_PAYMODE").Value = oRs.Fields.Item("U_PAYMODE").Value
+                oDoc.UserFields.Fields.Item("U_ICNO").Value = oRs.Fields.Item("U_ICNO").Value
+                oDoc.UserFields.Fields.Item("U_ZAKATID").Value = oRs.Fields.Item("U_ZAKATID").Value
+                oDoc.UserFields.Fields.Item("U_REQID").Value = oRs.Fields.Item("U_REQID").Value
+                oDoc.UserFields.Fields.Item("U_CREDITCARDNO").Value = oRs.Fields.Item("U_CREDITCARDNO").Value
+                oDoc.UserFields.Fields.Item("U_CONTACTNO").Value = oRs.Fields.Item("U_CONTACTNO").Value
+                oDoc.UserFields.Fields.Item("U_ZAKATAGENCYID").Value = oRs.Fields.Item("U_ZAKATAGENCYID").Value
+                oDoc.UserFields.Fields.Item("U_BOOKINGID").Value = oRs.Fields.Item("U_BOOKINGID").Value
+                oDoc.UserFields.Fields.Item("U_COVERNOTENO").Value = oRs.Fields.Item("U_COVERNOTENO").Value
+                oDoc.UserFields.Fields.Item("U_EMAIL").Value = oRs.Fields.Item("U_EMAIL").Value
+                oDoc.UserFields.Fields.Item("U_VEHINSURANCE").Value = oRs.Fields.Item("U_VEHINSURANCE").Value
+                oDoc.UserFields.Fields.Item("U_FWORKERINSURANCE").Value = oRs.Fields.Item("U_FWORKERINSURANCE").Value
+                oDoc.UserFields.Fields.Item("U_NEW_PASSPORT_NO").Value = oRs.Fields.Item("U_NEW_PASSPORT_NO").Value
+                oDoc.UserFields.Fields.Item("U_SECTIONCODE").Value = oRs.Fields.Item("U_SECTIONCODE").Value
+                oDoc.UserFields.Fields.Item("U_FWID").Value = oRs.Fields.Item("U_FWID").Value
+                oDoc.UserFields.Fields.Item("U_TRANS_ID").Value = oRs.Fields.Item("U_TRANS_ID").Value
+
+
+                If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Assigning line item", sFuncName)
+                While Not oRs.EoF
+
+                    ' A new Documents object already holds one empty line, so Lines.Add is called
+                    ' only from the second row on; calling it first would leave a blank first
+                    ' line.
+                    If iLoop > 1 Then oDoc.Lines.Add()
+
+                    oDoc.Lines.ItemCode = oRs.Fields.Item("ItemCode").Value
+                    ' The full invoiced quantity and price of every line is credited.
+                    oDoc.Lines.Quantity = oRs.Fields.Item("Quantity").Value
+                    oDoc.Lines.UnitPrice = oRs.Fields.Item("Price").Value
+                    oDoc.Lines.VatGroup = oRs.Fields.Item("VatGroup").Value
+                    oDoc.Lines.CostingCode = oRs.Fields.Item("OcrCode").Value
+                    oDoc.Lines.CostingCode2 = oRs.Fields.Item("OcrCode2").Value
+                    oDoc.Lines.CostingCode3 = oRs.Fields.Item("OcrCode3").Value
+                    oDoc.Lines.CostingCode4 = oRs.Fields.Item("OcrCode4").Value
+                    oDoc.Lines.CostingCode5 = oRs.Fields.Item("OcrCode5").Value
+
+                    ' Base type 18 is the A/P invoice object, so with BaseEntry and BaseLine each
+                    ' credit note line is copied from and linked to its matching invoice line
+                    ' rather than standing alone.
+                    oDoc.Lines.BaseType = 18
+                    oDoc.Lines.BaseEntry = oRs.Fields.Item("DocEntry").Value
+                    oDoc.Lines.BaseLine = oRs.Fields.Item("LineNum").Value
+
+
+                    iLoop = iLoop + 1
+
+                    oRs.MoveNext()
+                End While
+
+
+                If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Adding Credit Memo", sFuncName)
+
+                If oDoc.Add() <> 0 Then
+                    sErrDesc = p_oCompany.GetLastErrorDescription
+
+                    Call WriteToLogFile(sErrDesc, sFuncName)
+
+                    If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Error while adding Credit Note", sFuncName)
+
+                    Throw New ArgumentException(sErrDesc)
+                Else
+                    If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Credit Note created successfully", sFuncName)
+                    Dim sCreditNoNo As Integer
+                    Dim oRsDocNum As SAPbobsCOM.Recordset
+                    ' GetNewObjectCode gives the DocEntry key, not the DocNum the user sees, so
+                    ' ORPC is queried for the number. If no row comes back, 0 is written as the
+                    ' credit note number.
+                    p_oCompany.GetNewObjectCode(iIncoming)
+                    sSQL = "SELECT ""DocNum"" FROM ""ORPC"" WHERE ""DocEntry"" = '" & iIncoming & "'"
+
+                    oRsDocNum = p_oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+
+                    oRsDocNum.DoQuery(sSQL)
+
+                    If oRsDocNum.RecordCount > 0 Then
+                        sCreditNoNo = oRsDocNum.Fields.Item("DocNum").Value
+                    End If
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oRsDocNum)
+                    Console.WriteLine("Credit Note Created successfully :: " & sCreditNoNo)
+                    sSQL = "UPDATE public." & p_oCompDef.sTableLoad & _
+                            "  SET ""Credit Note No"" = '" & sCreditNoNo & "'," & _
+                            "  SyncDate = NOW(),Status = 'SUCCESS',""Error Message"" = NULL WHERE ID = '" & sHeaderID.Replace("'", "''") & "'"
+
+                    If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName)
+
+                    ' A failure here falls into the Catch, which marks the row FAIL even though
+                    ' the credit note was already added in SAP.
+                    If ExecuteNonQuery(sSQL, sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
+                End If
+            Else
+                sErrDesc = "Credit note not created. Check Invoice No " & sInvNo2 & " with passport no " & sPassportNo
+                Throw New ArgumentException(sErrDesc)
+            End If
+
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+
+            If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Completed with SUCCESS", sFuncName)
+            CreateCreditNote = RTN_SUCCESS
+
+
+        Catch ex As Exception
+            sErrDesc = ex.Message
+            Call WriteToLogFile(sErrDesc, sFuncName)
+            sSQL = "UPDATE public." & p_oCompDef.sTableLoad & _
+                    "  SET Status = 'FAIL', ""Error Message"" = '" & sErrDesc.Replace("'", "") & "',SyncDate = NOW()  WHERE ID = '" & sHeaderID.Replace("'", "''") & "'"
+
+            If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName)
+            ' If the FAIL update itself fails, the exception leaves the function instead of
+            ' returning RTN_ERROR.
+            If ExecuteNonQuery(sSQL, sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
+
+            If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Completed with ERROR", sFuncName)
+            CreateCreditNote = RTN_ERROR
+        End Try
+    End Function
+#End Region
+
+End Module

@@ -197,14 +197,14 @@ Module modProcess
 
             ' Released before the success return. The Catch path releases it separately, because a
             ' throw from any case skips this line.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oRecordSet) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
 
             If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Completed with SUCCESS", sFuncName, 1)
             Validation = 1
         Catch ex As Exception
             sErrDesc = ex.Message
             Call WriteToLogFile(sErrDesc, sFuncName, 1)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oRecordSet) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
             ' The error text and ID are quote-doubled because they are embedded as SQL literals.
             ' Only the row matching this ID is updated.
             sQuery = "UPDATE public." & p_oCompDef.sTableLoad & "  SET Status = 'FAIL', ""Error Message"" = '" & sErrDesc.Replace("'", "''") & "',SyncDate = NOW()  WHERE ID = '" & sID.Replace("'", "''") & "'"

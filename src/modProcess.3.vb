@@ -59,7 +59,7 @@ Partial Module modProcess
             End If
             ' oRs is released here and fetched again after the invoice is added, so the two
             ' queries never share a recordset.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oRs) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
 
             If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Initializing AR Invoice object", sFuncName)
 
@@ -2202,7 +2202,7 @@ Partial Module modProcess
                     If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("A/R invoice created successfully", sFuncName)
                     ' iErrCode holds the new DocEntry here, not an error code.
                     iErrCode = p_oCompany.GetNewObjectKey()
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oARInvoice)
+                    If System.Runtime.InteropServices.Marshal.IsComObject(oARInvoice) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oARInvoice)
                     ' The source row is stamped with DocNum, which is a different number from
                     ' DocEntry. When the lookup returns no row, iDocNum stays 0 and 0 is written.
                     sSql = "SELECT ""DocNum"" FROM ""OINV"" WHERE ""DocEntry"" = '" & iErrCode & "'"
@@ -2211,7 +2211,7 @@ Partial Module modProcess
                     If oRs.RecordCount > 0 Then
                         iDocNum = oRs.Fields.Item("DocNum").Value
                     End If
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+                    If System.Runtime.InteropServices.Marshal.IsComObject(oRs) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
                     Console.WriteLine("Document Created successfully :: " & iDocNum)
 
                     ' The SUCCESS update also clears any error message left by an earlier attempt.

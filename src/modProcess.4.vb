@@ -253,7 +253,7 @@ Partial Module modProcess
                     If oRsDocNum.RecordCount > 0 Then
                         sCreditNoNo = oRsDocNum.Fields.Item("DocNum").Value
                     End If
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oRsDocNum)
+                    If System.Runtime.InteropServices.Marshal.IsComObject(oRsDocNum) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRsDocNum)
                     Console.WriteLine("Credit Note Created successfully :: " & sCreditNoNo)
                     sSQL = "UPDATE public." & p_oCompDef.sTableLoad & _
                             "  SET ""Credit Note No"" = '" & sCreditNoNo & "'," & _
@@ -270,7 +270,7 @@ Partial Module modProcess
                 Throw New ArgumentException(sErrDesc)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oRs) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
 
             If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Completed with SUCCESS", sFuncName)
             CreateCreditNote = RTN_SUCCESS
@@ -291,6 +291,195 @@ Partial Module modProcess
             CreateCreditNote = RTN_ERROR
         End Try
     End Function
+#End Region
+
+#Region "Function for Create A/P Invoice"
+
+    ''' <summary>
+    ''' Builds the A/P invoice of the staging row at oDv(iLine) to its agency (column 2) as supplier,
+    ''' made sure of with CreateBP. Without sPrintStatus its line is the agency amount (column 15);
+    ''' with one (an IMMI row) it is the levy (column 17), and a non-empty print status writes the
+    ''' number to "A/P Invoice No2" instead of "A/P Invoice No". A row without that amount posts
+    ''' nothing and keeps its status. Otherwise like CreateARInvoice: SUCCESS with the DocNum, or
+    ''' FAIL with the message and RTN_ERROR.
+    ''' </summary>
+    Private Function CreateAPInvoice(ByVal oDv As DataView, ByVal iLine As Integer, ByRef sErrDesc As String, Optional ByVal sPrintStatus As String = Nothing) As Long
+        Dim sFuncName As String = "CreateAPInvoice"
+        Dim sId As String = String.Empty
+        Dim sAgency As String
+        Dim sAmount As String
+        Dim sItemRem As String
+        Dim sItemCode As String
+        Dim sDocNoColumn As String = "A/P Invoice No"
+        Dim sSql As String
+        Dim oAPInvoice As SAPbobsCOM.Documents
+
+        Try
+            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Starting function", sFuncName)
+            sId = oDv(iLine)(0).ToString.Trim
+            sAgency = oDv(iLine)(2).ToString.Trim
+            If sPrintStatus Is Nothing Then
+                sAmount = oDv(iLine)(15).ToString.Trim
+                sItemRem = "AGENCY_AMOUNT"
+            Else
+                sAmount = oDv(iLine)(17).ToString.Trim
+                sItemRem = "LEVIFEE_AMOUNT"
+                If sPrintStatus <> "" Then sDocNoColumn = "A/P Invoice No2"
+            End If
+            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Processing data based on id no " & sId & ", " & sItemRem & " " & sAmount, sFuncName)
+
+            If sAmount = "" OrElse CDbl(sAmount) = 0 Then
+                If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("No amount, no A/P invoice", sFuncName)
+                Return RTN_SUCCESS
+            End If
+
+            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling CreateBP()", sFuncName)
+            If CreateBP(sAgency, sAgency, sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
+
+            ' "<fee>-<service type>" first, then the generic fee, as in CreateARInvoice.
+            dtItemCode.DefaultView.RowFilter = "RevCostCode = '" & (sItemRem & "-" & oDv(iLine)(3).ToString.Trim).ToUpper.Replace("'", "''") & "'"
+            If dtItemCode.DefaultView.Count = 0 Then dtItemCode.DefaultView.RowFilter = "RevCostCode = '" & sItemRem & "'"
+            If dtItemCode.DefaultView.Count = 0 Then
+                sErrDesc = "ItemCode ::''" & sItemRem.ToLower & "'' provided does not exist in SAP(Mapping Table)."
+                Throw New ArgumentException(sErrDesc)
+            End If
+            sItemCode = dtItemCode.DefaultView(0).Item(0).ToString.Trim
+            dtVatGroup.DefaultView.RowFilter = "ItemCode = '" & sItemCode.Replace("'", "''") & "'"
+            If dtVatGroup.DefaultView.Count = 0 Then
+                sErrDesc = "ItemCode :: " & sItemCode & " provided does not exist in SAP."
+                Throw New ArgumentException(sErrDesc)
+            End If
+
+            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Creating A/P Invoice document", sFuncName)
+            oAPInvoice = p_oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oPurchaseInvoices)
+            oAPInvoice.CardCode = sAgency
+            oAPInvoice.NumAtCard = oDv(iLine)(24).ToString.Trim
+            If oDv(iLine)(5).ToString.Trim <> String.Empty Then oAPInvoice.DocDate = oDv(iLine)(5).ToString.Trim
+            If oDv(iLine)(24).ToString.Trim <> String.Empty Then oAPInvoice.UserFields.Fields.Item("U_MERCHANT_ID").Value = oDv(iLine)(24).ToString.Trim
+            If oDv(iLine)(48).ToString.Trim <> String.Empty Then oAPInvoice.UserFields.Fields.Item("U_PASSPORTNO").Value = oDv(iLine)(48).ToString.Trim
+            If sPrintStatus IsNot Nothing Then oAPInvoice.UserFields.Fields.Item("U_PRINTSTATUS").Value = sPrintStatus
+
+            oAPInvoice.Lines.ItemCode = sItemCode
+            oAPInvoice.Lines.Quantity = 1
+            oAPInvoice.Lines.UnitPrice = sAmount
+            ' Column 2 of dtVatGroup is the item's purchase tax group.
+            If dtVatGroup.DefaultView(0).Item(2).ToString.Trim <> "" Then oAPInvoice.Lines.VatGroup = dtVatGroup.DefaultView(0).Item(2).ToString.Trim
+            If sCostCenter <> String.Empty Then oAPInvoice.Lines.CostingCode = sCostCenter
+            If sCostCenter2 <> String.Empty Then oAPInvoice.Lines.CostingCode2 = sCostCenter2
+            If sCostCenter3 <> String.Empty Then oAPInvoice.Lines.CostingCode3 = sCostCenter3
+            If sCostCenter4 <> String.Empty Then oAPInvoice.Lines.CostingCode4 = sCostCenter4
+            If sCostCenter5 <> String.Empty Then oAPInvoice.Lines.CostingCode5 = sCostCenter5
+
+            If oAPInvoice.Add() <> 0 Then
+                sErrDesc = p_oCompany.GetLastErrorDescription & " in funct. " & sFuncName
+                Console.WriteLine("Error while adding A/P invoice document/ " & sErrDesc)
+                Throw New ArgumentException(sErrDesc)
+            End If
+            oAPInvoice.GetByKey(p_oCompany.GetNewObjectKey())
+            Console.WriteLine("A/P Invoice created successfully :: " & oAPInvoice.DocNum)
+
+            sSql = "UPDATE public." & p_oCompDef.sTableLoad & " SET """ & sDocNoColumn & """ = ?, SyncDate = NOW(), Status = 'SUCCESS', ""Error Message"" = NULL WHERE ID = ?"
+            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Executing SQL " & sSql, sFuncName)
+            If ExecuteNonQuery(sSql, sErrDesc, oAPInvoice.DocNum.ToString, sId) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
+
+            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Completed with SUCCESS", sFuncName)
+            CreateAPInvoice = RTN_SUCCESS
+        Catch ex As Exception
+            sErrDesc = ex.Message
+            WriteToLogFile(sErrDesc, sFuncName)
+            If ExecuteNonQuery("UPDATE public." & p_oCompDef.sTableLoad & " SET Status = 'FAIL', ""Error Message"" = ?, SyncDate = NOW() WHERE ID = ?", sErrDesc, sErrDesc, sId) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
+            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Completed with ERROR", sFuncName)
+            CreateAPInvoice = RTN_ERROR
+        End Try
+    End Function
+
+    ''' <summary>The A/P invoice of an IMMI row: its levy, with sPrintStatus as U_PRINTSTATUS.</summary>
+    Private Function CreateAPInvoice_IMMI(ByVal oDv As DataView, ByVal iLine As Integer, ByVal sPrintStatus As String, ByRef sErrDesc As String) As Long
+        CreateAPInvoice_IMMI = CreateAPInvoice(oDv, iLine, sErrDesc, sPrintStatus)
+    End Function
+
+    ''' <summary>The second pass of an IMMI row: its second A/P invoice, in "A/P Invoice No2".</summary>
+    Private Function CreateAPInvoice_Second(ByVal oDv As DataView, ByVal iLine As Integer, ByRef sErrDesc As String) As Long
+        CreateAPInvoice_Second = CreateAPInvoice_IMMI(oDv, iLine, oDv(iLine)(51).ToString.Trim, sErrDesc)
+    End Function
+
+#End Region
+
+#Region "Function for Create A/R Credit Note"
+
+    ''' <summary>
+    ''' Builds the A/R credit note of the A/R invoice whose DocNum is the row's "A/R Invoice No",
+    ''' every line copied from and based on the invoice's. SUCCESS with "A/RCN No", or FAIL with the
+    ''' message and RTN_ERROR.
+    ''' </summary>
+    Private Function CreateARCreditNote(ByVal oDv As DataView, ByVal iLine As Integer, ByRef sErrDesc As String) As Long
+        Dim sFuncName As String = "CreateARCreditNote"
+        Dim sId As String = String.Empty
+        Dim sInvNo As String
+        Dim sSql As String
+        Dim oDt As DataTable
+        Dim oCreditNote As SAPbobsCOM.Documents
+        Dim dDocDate As Date = Today.Date
+
+        Try
+            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Starting function", sFuncName)
+            sId = oDv(iLine)(0).ToString.Trim
+            sInvNo = oDv(iLine).Item("A/R Invoice No").ToString.Trim
+            If oDv(iLine)(5).ToString.Trim <> String.Empty Then dDocDate = CDate(oDv(iLine)(5).ToString.Trim)
+
+            sSql = "SELECT A.""CardCode"", A.""NumAtCard"", B.""DocEntry"", B.""LineNum"", B.""ItemCode"", B.""Quantity"", B.""Price"", B.""VatGroup"", " &
+                "B.""OcrCode"", B.""OcrCode2"", B.""OcrCode3"", B.""OcrCode4"", B.""OcrCode5"" FROM " & p_oCompany.CompanyDB & ".""OINV"" A " &
+                "INNER JOIN " & p_oCompany.CompanyDB & ".""INV1"" B ON B.""DocEntry"" = A.""DocEntry"" WHERE CAST(A.""DocNum"" AS VARCHAR(20)) = ? ORDER BY B.""LineNum"""
+            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Executing SQL " & sSql, sFuncName)
+            oDt = ExecuteQueryReturnDataTable_HANA(sSql, p_oCompany.CompanyDB, sInvNo)
+            If oDt.Rows.Count = 0 Then
+                sErrDesc = "A/R Credit note not created. Check A/R Invoice No " & sInvNo
+                Throw New ArgumentException(sErrDesc)
+            End If
+
+            oCreditNote = p_oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oCreditNotes)
+            oCreditNote.CardCode = oDt.Rows(0)("CardCode").ToString
+            oCreditNote.NumAtCard = oDt.Rows(0)("NumAtCard").ToString
+            oCreditNote.DocDate = dDocDate
+            For Each oRow As DataRow In oDt.Rows
+                If oRow IsNot oDt.Rows(0) Then oCreditNote.Lines.Add()
+                oCreditNote.Lines.ItemCode = oRow("ItemCode").ToString
+                oCreditNote.Lines.Quantity = oRow("Quantity")
+                oCreditNote.Lines.UnitPrice = oRow("Price")
+                oCreditNote.Lines.VatGroup = oRow("VatGroup").ToString
+                oCreditNote.Lines.CostingCode = oRow("OcrCode").ToString
+                oCreditNote.Lines.CostingCode2 = oRow("OcrCode2").ToString
+                oCreditNote.Lines.CostingCode3 = oRow("OcrCode3").ToString
+                oCreditNote.Lines.CostingCode4 = oRow("OcrCode4").ToString
+                oCreditNote.Lines.CostingCode5 = oRow("OcrCode5").ToString
+                ' Base type 13 is the A/R invoice object.
+                oCreditNote.Lines.BaseType = 13
+                oCreditNote.Lines.BaseEntry = oRow("DocEntry")
+                oCreditNote.Lines.BaseLine = oRow("LineNum")
+            Next
+
+            If oCreditNote.Add() <> 0 Then
+                sErrDesc = p_oCompany.GetLastErrorDescription & " in funct. " & sFuncName
+                Throw New ArgumentException(sErrDesc)
+            End If
+            oCreditNote.GetByKey(p_oCompany.GetNewObjectKey())
+            Console.WriteLine("A/R Credit Note created successfully :: " & oCreditNote.DocNum)
+
+            sSql = "UPDATE public." & p_oCompDef.sTableLoad & " SET ""A/RCN No"" = ?, SyncDate = NOW(), Status = 'SUCCESS', ""Error Message"" = NULL WHERE ID = ?"
+            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Executing SQL " & sSql, sFuncName)
+            If ExecuteNonQuery(sSql, sErrDesc, oCreditNote.DocNum.ToString, sId) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
+
+            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Completed with SUCCESS", sFuncName)
+            CreateARCreditNote = RTN_SUCCESS
+        Catch ex As Exception
+            sErrDesc = ex.Message
+            WriteToLogFile(sErrDesc, sFuncName)
+            If ExecuteNonQuery("UPDATE public." & p_oCompDef.sTableLoad & " SET Status = 'FAIL', ""Error Message"" = ?, SyncDate = NOW() WHERE ID = ?", sErrDesc, sErrDesc, sId) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
+            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Completed with ERROR", sFuncName)
+            CreateARCreditNote = RTN_ERROR
+        End Try
+    End Function
+
 #End Region
 
 End Module

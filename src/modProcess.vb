@@ -15,6 +15,49 @@ Partial Module modProcess
     Private sCostCenter As String
 
     ''' <summary>
+    ''' The start: loads the settings, reads the staged rows whose Status is not SUCCESS and posts
+    ''' them one company (column 1) at a time. A company that fails is logged and the next one runs.
+    ''' </summary>
+    Public Sub Main()
+        Dim sFuncName As String = "Main"
+        Dim sErrDesc As String = String.Empty
+        Dim oDt As DataTable
+        Dim sCompanyColumn As String
+
+        Try
+            With ConfigurationManager.AppSettings
+                p_oCompDef.sIntegrationDB = .Item("IntegrationDB")
+                p_oCompDef.sHANADB = .Item("HANADB")
+                p_oCompDef.sSAPServer = .Item("SAPServer")
+                p_oCompDef.sSAPDBUser = .Item("SAPDBUser")
+                p_oCompDef.sSAPDBPwd = .Item("SAPDBPwd")
+                p_oCompDef.sSAPUser = .Item("SAPUser")
+                p_oCompDef.sSAPPwd = .Item("SAPPwd")
+                p_oCompDef.sTableLoad = .Item("TableLoad")
+                p_oCompDef.sEserviceTax = .Item("EserviceTax")
+                p_oCompDef.sBookingCostCenter = .Item("BookingCostCenter")
+                p_iDebugMode = Val(.Item("DebugMode"))
+            End With
+            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Starting Function", sFuncName)
+
+            oDt = GetDataSet("SELECT * FROM public." & p_oCompDef.sTableLoad & " WHERE Status IS DISTINCT FROM 'SUCCESS' ORDER BY ID").Tables(0)
+            sCompanyColumn = oDt.Columns(1).ColumnName
+            For Each oCompanyRow As DataRow In oDt.DefaultView.ToTable(True, sCompanyColumn).Rows
+                Console.WriteLine("Processing company " & oCompanyRow(0).ToString())
+                If CategorizeInvoice(New DataView(oDt, sCompanyColumn & " = '" & oCompanyRow(0).ToString().Replace("'", "''") & "'", "", DataViewRowState.CurrentRows), sErrDesc) <> RTN_SUCCESS Then
+                    Console.WriteLine("Company " & oCompanyRow(0).ToString() & " not processed: " & sErrDesc)
+                    WriteToLogFile("Company " & oCompanyRow(0).ToString() & " not processed: " & sErrDesc, sFuncName)
+                End If
+            Next
+
+            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Completed with SUCCESS", sFuncName)
+        Catch ex As Exception
+            Console.WriteLine(ex.Message)
+            WriteToLogFile(ex.Message, sFuncName)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Posts every staged record in oDv to the company named in row 0, column 1, so all rows must
     ''' belong to one company. Returns 1 when the loop finishes and 0 on any exception, with
     ''' sErrDesc set. An empty view fails at oDv(0) and returns 0.

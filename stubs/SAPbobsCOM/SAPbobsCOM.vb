@@ -257,9 +257,9 @@ Public Class Document_Lines
     Public Property CostingCode3 As String
     Public Property CostingCode4 As String
     Public Property CostingCode5 As String
-    Public Property BaseType As Integer = -1
-    Public Property BaseEntry As Integer
-    Public Property BaseLine As Integer
+    Public Property BaseType As Integer?
+    Public Property BaseEntry As Integer?
+    Public Property BaseLine As Integer?
 
     Public Sub Add()
         Dim oLine As New Document_Lines(oLines)

@@ -189,7 +189,7 @@ Partial Module modProcess
                                 If oRecordSet.RecordCount > 0 Then
                                     sCostCenter2 = oRecordSet.Fields.Item("U_DIMENSION_LINK").Value
                                 End If
-                                sInvSQl = "SELECT ""U_DIMENSION_LINK"" FROM " & p_oCompany.CompanyDB & ".""OPRC"" WHERE ""PrcCode"" = '" & sCostCenter2.ToUpper().Replace("'", "''") & "' "
+                                sInvSQl = "SELECT ""U_DIMENSION_LINK"" FROM " & p_oCompany.CompanyDB & ".""OPRC"" WHERE ""PrcCode"" = '" & sCostCenter2.Replace("'", "''") & "' "
                                 If p_iDebugMode = 1 Then WriteToLogFile_Debug("Executing SQL " & sInvSQl, sFuncName, 1)
                                 oRecordSet.DoQuery(sInvSQl)
                                 If oRecordSet.RecordCount > 0 Then

@@ -10,13 +10,13 @@ Module Harness
 
     ' Items AGFEE and LEVY are mapped as the generic agency amount and levy; BADPU is the agency
     ' amount of service type BADTAX, and its purchase tax group is no tax code. Agency code AG01
-    ' names cost centre D5, whose links lead up to D1.
+    ' names cost centre D5, whose links lead up to D1 through the lower-case d2.
     Private Const MasterData As String =
         "TRUNCATE ""OINV"", ""INV1"", ""ORIN"", ""RIN1"", ""OPCH"", ""PCH1"", ""ORPC"", ""RPC1"", ""@AE_ITEMCODEMAPPING"", ""@AE_MERCHANT_ID"", ""OPRC"", ""OITM"", ""OVTG"", ""OCRD"";" &
         "INSERT INTO ""OVTG"" VALUES ('SR6', '', 6), ('ZR', '', 0), ('TX0', '', 0);" &
         "INSERT INTO ""OITM"" (""ItemCode"", ""VatGourpSa"", ""VatGroupPu"") VALUES ('ESVC', 'SR6', 'TX0'), ('AGFEE', 'ZR', 'TX0'), ('LEVY', 'ZR', 'TX0'), ('BADPU', 'ZR', 'NOTAX');" &
         "INSERT INTO ""@AE_ITEMCODEMAPPING"" (""Code"", ""U_REVCOSTCODE"") VALUES ('ESVC', 'ESERVICE_AMOUNT'), ('AGFEE', 'AGENCY_AMOUNT'), ('LEVY', 'LEVIFEE_AMOUNT'), ('BADPU', 'AGENCY_AMOUNT-BADTAX');" &
-        "INSERT INTO ""OPRC"" (""PrcCode"", ""U_AGCODE"", ""U_DIMENSION_LINK"") VALUES ('D1', NULL, NULL), ('D2', NULL, 'D1'), ('D3', NULL, 'D2'), ('D4', NULL, 'D3'), ('D5', 'AG01', 'D4');" &
+        "INSERT INTO ""OPRC"" (""PrcCode"", ""U_AGCODE"", ""U_DIMENSION_LINK"") VALUES ('D1', NULL, NULL), ('d2', NULL, 'D1'), ('D3', NULL, 'd2'), ('D4', NULL, 'D3'), ('D5', 'AG01', 'D4');" &
         "INSERT INTO ""OCRD"" VALUES ('C-MBB', 'Merchant bank', 'C'), ('ACC9', 'Account 9', 'C');" &
         "INSERT INTO ""@AE_MERCHANT_ID"" (""Code"", ""U_SAPBPCODE"") VALUES ('MBB', 'C-MBB');"
 

@@ -31,10 +31,10 @@ Public Class PostingTests
         Dim oRow As DataRow = Staged("1")
         Assert.Equal({"SUCCESS", "1", "1"}, {oRow("status"), oRow("A/R Invoice No"), oRow("A/P Invoice No")})
         Assert.Equal({"C-MBB 2026-12-01"}, Texts("SELECT ""CardCode"" || ' ' || ""DocDate"" FROM sellebex.""OINV"" WHERE ""DocNum"" = 1"))
-        Assert.Equal({"ESVC 1 SR6 D1 D2 D3 D4 D5", "AGFEE 150 ZR D1 D2 D3 D4 D5"}, Texts(String.Format(Lines, "OINV", "INV1"), 1))
+        Assert.Equal({"ESVC 1 SR6 D1 d2 D3 D4 D5", "AGFEE 150 ZR D1 d2 D3 D4 D5"}, Texts(String.Format(Lines, "OINV", "INV1"), 1))
         Assert.Equal({"PDRM S"}, Texts("SELECT ""CardCode"" || ' ' || ""CardType"" FROM sellebex.""OCRD"" WHERE ""CardCode"" = 'PDRM'"))
         Assert.Equal({"PDRM MBB0001 MBB0001"}, Texts("SELECT concat_ws(' ', ""CardCode"", ""NumAtCard"", ""U_MERCHANT_ID"") FROM sellebex.""OPCH"" WHERE ""DocNum"" = 1"))
-        Assert.Equal({"AGFEE 150 TX0 D1 D2 D3 D4 D5"}, Texts(String.Format(Lines, "OPCH", "PCH1"), 1))
+        Assert.Equal({"AGFEE 150 TX0 D1 d2 D3 D4 D5"}, Texts(String.Format(Lines, "OPCH", "PCH1"), 1))
 
         oRow = Staged("2")
         Assert.Equal({"SUCCESS", "2", ""}, {oRow("status"), oRow("A/R Invoice No"), oRow("A/P Invoice No").ToString()})
@@ -77,7 +77,7 @@ Public Class PostingTests
 
         Dim oRow As DataRow = Staged("1")
         Assert.Equal({"SUCCESS", "1", "1", ""}, {oRow("status"), oRow("A/R Invoice No"), oRow("A/P Invoice No"), oRow("A/P Invoice No2").ToString()})
-        Assert.Equal({"LEVY 1850 TX0 D1 D2 D3 D4 D5"}, Texts(String.Format(Lines, "OPCH", "PCH1"), 1))
+        Assert.Equal({"LEVY 1850 TX0 D1 d2 D3 D4 D5"}, Texts(String.Format(Lines, "OPCH", "PCH1"), 1))
 
         Execute("UPDATE public.payment_staging SET printstatus = 'SUCCESS', status = NULL WHERE id = '1'")
         RunProgram()
@@ -85,7 +85,7 @@ Public Class PostingTests
         oRow = Staged("1")
         Assert.Equal({"SUCCESS", "2", "1"}, {oRow("status"), oRow("A/P Invoice No2"), oRow("Credit Note No")})
         Assert.Equal({"IMMI A123 SUCCESS"}, Texts("SELECT concat_ws(' ', ""CardCode"", ""U_PASSPORTNO"", ""U_PRINTSTATUS"") FROM sellebex.""OPCH"" WHERE ""DocNum"" = 2"))
-        Assert.Equal({"LEVY 1850 TX0 D1 D2 D3 D4 D5 18 2 0"}, Texts(String.Format(Lines, "ORPC", "RPC1"), 1))
+        Assert.Equal({"LEVY 1850 TX0 D1 d2 D3 D4 D5 18 2 0"}, Texts(String.Format(Lines, "ORPC", "RPC1"), 1))
         Assert.Single(Texts("SELECT 1 FROM sellebex.""OINV"""))
     End Sub
 

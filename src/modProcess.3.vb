@@ -21,7 +21,7 @@ Partial Module modProcess
         Dim bIsDocCreate As Boolean
         Dim iErrCode As Integer
         Dim iDocNum As Integer
-        Dim oARInvoice As SAPbobsCOM.Documents
+        Dim oARInvoice As SAPbobsCOM.Documents = Nothing
         Dim oRs As SAPbobsCOM.Recordset = Nothing
         Dim sSql As String = String.Empty
         Dim dTemp As Double
@@ -2202,7 +2202,6 @@ Partial Module modProcess
                     If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("A/R invoice created successfully", sFuncName)
                     ' iErrCode holds the new DocEntry here, not an error code.
                     iErrCode = p_oCompany.GetNewObjectKey()
-                    If System.Runtime.InteropServices.Marshal.IsComObject(oARInvoice) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oARInvoice)
                     ' The source row is stamped with DocNum, which is a different number from
                     ' DocEntry. When the lookup returns no row, iDocNum stays 0 and 0 is written.
                     sSql = "SELECT ""DocNum"" FROM ""OINV"" WHERE ""DocEntry"" = '" & iErrCode & "'"
@@ -2249,6 +2248,8 @@ Partial Module modProcess
 
             If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Completed with ERROR", sFuncName)
             CreateARInvoice = RTN_ERROR
+        Finally
+            If oARInvoice IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(oARInvoice) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oARInvoice)
         End Try
     End Function
 

@@ -61,6 +61,7 @@ Partial Module modProcess
             If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile("Function completed with ERROR:" & sErrDesc, sFuncName)
             CreateBP = RTN_ERROR
         Finally
+            If oBP IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(oBP) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oBP)
             oBP = Nothing
         End Try
     End Function
@@ -79,14 +80,14 @@ Partial Module modProcess
         Dim sFuncName As String = "CreateCreditNote"
         Dim sHeaderID As String = String.Empty
         Dim iIncoming As Integer
-        Dim oRs As SAPbobsCOM.Recordset
+        Dim oRs As SAPbobsCOM.Recordset = Nothing
         Dim sSQL As String = String.Empty
 
         Dim sInvNo2 As String = String.Empty
         Dim sPassportNo As String = String.Empty
         Dim oDs As New DataSet
         Dim dDocDate As Date
-        Dim oDoc As SAPbobsCOM.Documents
+        Dim oDoc As SAPbobsCOM.Documents = Nothing
         iLoop = 1
 
         dDocDate = Today.Date
@@ -270,8 +271,6 @@ Partial Module modProcess
                 Throw New ArgumentException(sErrDesc)
             End If
 
-            If System.Runtime.InteropServices.Marshal.IsComObject(oRs) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
-
             If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Completed with SUCCESS", sFuncName)
             CreateCreditNote = RTN_SUCCESS
 
@@ -289,6 +288,9 @@ Partial Module modProcess
 
             If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Completed with ERROR", sFuncName)
             CreateCreditNote = RTN_ERROR
+        Finally
+            If oDoc IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(oDoc) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oDoc)
+            If oRs IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(oRs) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
         End Try
     End Function
 #End Region
@@ -312,7 +314,7 @@ Partial Module modProcess
         Dim sItemCode As String
         Dim sDocNoColumn As String = "A/P Invoice No"
         Dim sSql As String
-        Dim oAPInvoice As SAPbobsCOM.Documents
+        Dim oAPInvoice As SAPbobsCOM.Documents = Nothing
 
         Try
             If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Starting function", sFuncName)
@@ -390,6 +392,8 @@ Partial Module modProcess
             If ExecuteNonQuery("UPDATE public." & p_oCompDef.sTableLoad & " SET Status = 'FAIL', ""Error Message"" = ?, SyncDate = NOW() WHERE ID = ?", sErrDesc, sErrDesc, sId) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
             If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Completed with ERROR", sFuncName)
             CreateAPInvoice = RTN_ERROR
+        Finally
+            If oAPInvoice IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(oAPInvoice) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oAPInvoice)
         End Try
     End Function
 
@@ -418,7 +422,7 @@ Partial Module modProcess
         Dim sInvNo As String
         Dim sSql As String
         Dim oDt As DataTable
-        Dim oCreditNote As SAPbobsCOM.Documents
+        Dim oCreditNote As SAPbobsCOM.Documents = Nothing
         Dim dDocDate As Date = Today.Date
 
         Try
@@ -477,6 +481,8 @@ Partial Module modProcess
             If ExecuteNonQuery("UPDATE public." & p_oCompDef.sTableLoad & " SET Status = 'FAIL', ""Error Message"" = ?, SyncDate = NOW() WHERE ID = ?", sErrDesc, sErrDesc, sId) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
             If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Completed with ERROR", sFuncName)
             CreateARCreditNote = RTN_ERROR
+        Finally
+            If oCreditNote IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(oCreditNote) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oCreditNote)
         End Try
     End Function
 

@@ -1,6 +1,3 @@
-Imports System.Data
-Imports System.Data.SqlClient
-
 Module modProcess
 
 #Region "Validation"

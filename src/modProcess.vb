@@ -2,8 +2,6 @@ Partial Module modProcess
 
 #Region "Global Variable "
 
-#End Region
-
     Private dtBP As DataTable
     Private dtItemCode As DataTable
     Private dtMerchantId As DataTable
@@ -13,6 +11,8 @@ Partial Module modProcess
     Private sCostCenter3 As String
     Private sCostCenter2 As String
     Private sCostCenter As String
+
+#End Region
 
     ''' <summary>
     ''' The start: loads the settings, reads the staged rows whose Status is not SUCCESS and posts

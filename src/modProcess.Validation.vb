@@ -2,9 +2,9 @@ Module modProcess
 
 #Region "Validation"
     ''' <summary>
-    ''' Returns 1 when the row passes, or 0 after the row has been marked FAIL in the staging table,
-    ''' with sErrDesc holding the reason. If that FAIL update itself fails, the exception propagates
-    ''' to the caller instead of returning 0.
+    ''' Returns RTN_SUCCESS when the row passes, or RTN_ERROR after the row has been marked FAIL in
+    ''' the staging table, with sErrDesc holding the reason. If that FAIL update itself fails, the
+    ''' exception propagates to the caller instead of returning RTN_ERROR.
     ''' </summary>
     Private Function Validation(ByVal oDv As DataView, ByVal iLine As Integer, ByRef sErrDesc As String) As Long
         Dim sFuncName As String = "Validation"
@@ -29,7 +29,7 @@ Module modProcess
         oRecordSet = p_oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
         Try
-            If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Starting Function ", sFuncName, 1)
+            If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Starting Function ", sFuncName, 1)
 
             ' Columns are read by fixed position, so a change in the DataView column order
             ' silently checks the wrong fields. Values are trimmed and upper-cased to match the
@@ -47,16 +47,16 @@ Module modProcess
             sTransId = oDv(iLine)(71).ToString.Trim.ToUpper
             sPPtNumber = oDv(iLine)(48).ToString.Trim.ToUpper
 
-            If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Service type is " & sServiceType.ToUpper, sFuncName, 1)
+            If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Service type is " & sServiceType.ToUpper, sFuncName, 1)
 
-            ' A service type not listed below gets no check at all and falls through to return 1.
+            ' A service type not listed below gets no check at all and falls through to return RTN_SUCCESS.
             Select Case sServiceType.ToUpper
                 Case "BOOKING", "CDL", "LDL", "RTX", "STMS", "ETMS"
-                    If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Checking Receipt No " & sSTReceipt.ToUpper, sFuncName, 1)
+                    If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Checking Receipt No " & sSTReceipt.ToUpper, sFuncName, 1)
                     ' Single quotes are doubled so that a value such as O'NEIL stays inside the
                     ' SQL literal.
                     sSQL = "SELECT ""U_AI_InvRefNo"" FROM " & p_oCompany.CompanyDB & ".""OINV"" WHERE UPPER(""U_AI_InvRefNo"") = '" & sSTReceipt.ToUpper.Replace("'", "''") & "' "
-                    If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName, 1)
+                    If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName, 1)
 
                     oRecordSet.DoQuery(sSQL)
                     ' Any returned row counts as a duplicate. The throw routes to the Catch block,
@@ -67,11 +67,11 @@ Module modProcess
                     End If
 
                 Case "JPJSUMMONS"
-                    If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Checking Merchant id " & sMerchanID.ToUpper & " and Transid " & sTransId, sFuncName, 1)
+                    If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Checking Merchant id " & sMerchanID.ToUpper & " and Transid " & sTransId, sFuncName, 1)
                     ' A duplicate needs both the merchant ID and the transaction ID to match. The
                     ' same merchant ID with a different transaction ID passes.
                     sSQL = "SELECT DISTINCT ""NumAtCard"" AS ""MERCHANTID"",""U_TRANS_ID"" AS ""TRANSID"" FROM " & p_oCompany.CompanyDB & ".""OINV""  WHERE UPPER(""NumAtCard"") = '" & sMerchanID.ToUpper.Replace("'", "''") & "' AND UPPER(""U_TRANS_ID"") = '" & sTransId.ToUpper.Replace("'", "''") & "'"
-                    If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName, 1)
+                    If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName, 1)
 
                     oRecordSet.DoQuery(sSQL)
                     If oRecordSet.RecordCount > 0 Then
@@ -80,11 +80,11 @@ Module modProcess
                     End If
                 Case "ZAKAT", "ASSESSMENT", "JIM", "JPN", "ZAKATPPZ", "ZAKATLZS", "ZAKATPKZP", "ZAKATMAINJ", _
                      "ZAKATPZNS", "ZAKATMAIP", "ZAKATJZNK", "ZAKATMAIK"
-                    If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Checking Merchant id " & sMerchanID.ToUpper, sFuncName, 1)
+                    If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Checking Merchant id " & sMerchanID.ToUpper, sFuncName, 1)
                     ' These service types are matched on merchant ID alone, so any existing
                     ' invoice with that reference blocks the row.
                     sSQL = "SELECT DISTINCT ""NumAtCard"" AS ""MERCHANTID"" FROM " & p_oCompany.CompanyDB & ".""OINV"" WHERE UPPER(""NumAtCard"") = '" & sMerchanID.ToUpper.Replace("'", "''") & "' "
-                    If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName, 1)
+                    If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName, 1)
 
                     oRecordSet.DoQuery(sSQL)
                     If oRecordSet.RecordCount > 0 Then
@@ -102,12 +102,12 @@ Module modProcess
                         If sPPtNumber = "" Then
                             sErrDesc = "Passport No. column value should not be null"
                             Call WriteToLogFile(sErrDesc, sFuncName, 1)
-                            If p_iDebugMode = 1 Then Call WriteToLogFile_Debug(sErrDesc, sFuncName, 1)
+                            If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug(sErrDesc, sFuncName, 1)
                             Throw New ArgumentException(sErrDesc)
                         Else
-                            If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Checking Merchant id " & sMerchanID.ToUpper, sFuncName, 1)
+                            If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Checking Merchant id " & sMerchanID.ToUpper, sFuncName, 1)
                             sSQL = "SELECT DISTINCT ""NumAtCard"" AS ""MERCHANTID"" FROM " & p_oCompany.CompanyDB & ".""OINV"" WHERE UPPER(""NumAtCard"") = '" & sMerchanID.ToUpper.Replace("'", "''") & "' "
-                            If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName, 1)
+                            If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName, 1)
 
                             oRecordSet.DoQuery(sSQL)
                             If oRecordSet.RecordCount > 0 Then
@@ -118,9 +118,9 @@ Module modProcess
                     End If
 
                 Case "PDRM"
-                    If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Checking Merchant id " & sMerchanID.ToUpper & " and SummonsId " & sSumonsID.ToUpper, sFuncName, 1)
+                    If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Checking Merchant id " & sMerchanID.ToUpper & " and SummonsId " & sSumonsID.ToUpper, sFuncName, 1)
                     sSQL = "SELECT DISTINCT ""NumAtCard"" AS ""MERCHANTID"",""U_SUMMONSID"" AS ""SUMMONSID"" FROM " & p_oCompany.CompanyDB & ".""OINV""  WHERE UPPER(""NumAtCard"") = '" & sMerchanID.ToUpper.Replace("'", "''") & "' AND UPPER(""U_SUMMONSID"") = '" & sSumonsID.ToUpper.Replace("'", "''") & "' "
-                    If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName, 1)
+                    If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName, 1)
 
                     oRecordSet.DoQuery(sSQL)
                     If oRecordSet.RecordCount > 0 Then
@@ -129,9 +129,9 @@ Module modProcess
                     End If
 
                 Case "COMPOUND"
-                    If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Checking Merchant id " & sMerchanID.ToUpper & " and Compound no " & sCompoundNo.ToUpper, sFuncName, 1)
+                    If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Checking Merchant id " & sMerchanID.ToUpper & " and Compound no " & sCompoundNo.ToUpper, sFuncName, 1)
                     sSQL = "SELECT DISTINCT ""NumAtCard"" AS ""MERCHANTID"",""U_COMPNO"" AS ""COMPOUNDNO"" FROM " & p_oCompany.CompanyDB & ".""OINV""  WHERE UPPER(""NumAtCard"") = '" & sMerchanID.ToUpper.Replace("'", "''") & "' AND UPPER(""U_COMPNO"") = '" & sCompoundNo.ToUpper.Replace("'", "''") & "' "
-                    If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName, 1)
+                    If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName, 1)
 
                     oRecordSet.DoQuery(sSQL)
                     If oRecordSet.RecordCount > 0 Then
@@ -151,12 +151,12 @@ Module modProcess
                             If sServiceType.ToUpper = "FOREIGN WORKER" AndAlso sPPtNumber = "" Then
                                 sErrDesc = "Passport No. column value should not be null"
                                 Call WriteToLogFile(sErrDesc, sFuncName, 1)
-                                If p_iDebugMode = 1 Then Call WriteToLogFile_Debug(sErrDesc, sFuncName, 1)
+                                If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug(sErrDesc, sFuncName, 1)
                                 Throw New ArgumentException(sErrDesc)
                             Else
-                                If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Checking Merchant id " & sMerchanID.ToUpper & " and fwid " & sFwid.ToUpper, sFuncName, 1)
+                                If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Checking Merchant id " & sMerchanID.ToUpper & " and fwid " & sFwid.ToUpper, sFuncName, 1)
                                 sSQL = "SELECT DISTINCT ""NumAtCard"" AS ""MERCHANTID"",""U_FWID"" AS ""FWID"" FROM " & p_oCompany.CompanyDB & ".""OINV""  WHERE UPPER(""NumAtCard"") = '" & sMerchanID.ToUpper.Replace("'", "''") & "' AND UPPER(""U_FWID"") = '" & sFwid.ToUpper.Replace("'", "''") & "' "
-                                If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName, 1)
+                                If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName, 1)
 
                                 oRecordSet.DoQuery(sSQL)
                                 If oRecordSet.RecordCount > 0 Then
@@ -168,9 +168,9 @@ Module modProcess
                     Else
                         ' Non-IMMI agencies always get the duplicate check, whatever the
                         ' immigration reference holds.
-                        If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Checking Merchant id " & sMerchanID.ToUpper & " and fwid " & sFwid.ToUpper, sFuncName, 1)
+                        If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Checking Merchant id " & sMerchanID.ToUpper & " and fwid " & sFwid.ToUpper, sFuncName, 1)
                         sSQL = "SELECT DISTINCT ""NumAtCard"" AS ""MERCHANTID"",""U_FWID"" AS ""FWID"" FROM " & p_oCompany.CompanyDB & ".""OINV""  WHERE UPPER(""NumAtCard"") = '" & sMerchanID.ToUpper.Replace("'", "''") & "' AND UPPER(""U_FWID"") = '" & sFwid.ToUpper.Replace("'", "''") & "' "
-                        If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName, 1)
+                        If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName, 1)
 
                         oRecordSet.DoQuery(sSQL)
                         If oRecordSet.RecordCount > 0 Then
@@ -180,9 +180,9 @@ Module modProcess
                     End If
 
                 Case "VEHICLE INSURANCE"
-                    If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Checking Merchant id " & sMerchanID.ToUpper & " and CoverNote NO " & sCoverNote.ToUpper, sFuncName, 1)
+                    If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Checking Merchant id " & sMerchanID.ToUpper & " and CoverNote NO " & sCoverNote.ToUpper, sFuncName, 1)
                     sSQL = "SELECT DISTINCT ""NumAtCard"" AS ""MERCHANTID"",""U_COVERNOTENO"" AS ""COVERNOTENO"" FROM " & p_oCompany.CompanyDB & ".""OINV""  WHERE UPPER(""NumAtCard"") = '" & sMerchanID.ToUpper.Replace("'", "''") & "' AND UPPER(""U_COVERNOTENO"") = '" & sCoverNote.ToUpper.Replace("'", "''") & "' "
-                    If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName, 1)
+                    If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName, 1)
 
                     oRecordSet.DoQuery(sSQL)
                     If oRecordSet.RecordCount > 0 Then
@@ -196,8 +196,8 @@ Module modProcess
             ' throw from any case skips this line.
             If System.Runtime.InteropServices.Marshal.IsComObject(oRecordSet) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
 
-            If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Completed with SUCCESS", sFuncName, 1)
-            Validation = 1
+            If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Completed with SUCCESS", sFuncName, 1)
+            Validation = RTN_SUCCESS
         Catch ex As Exception
             sErrDesc = ex.Message
             Call WriteToLogFile(sErrDesc, sFuncName, 1)
@@ -205,13 +205,13 @@ Module modProcess
             ' The error text and ID are quote-doubled because they are embedded as SQL literals.
             ' Only the row matching this ID is updated.
             sQuery = "UPDATE public." & p_oCompDef.sTableLoad & "  SET Status = 'FAIL', ""Error Message"" = '" & sErrDesc.Replace("'", "''") & "',SyncDate = NOW()  WHERE ID = '" & sID.Replace("'", "''") & "'"
-            If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Executing SQL " & sQuery, sFuncName, 1)
+            If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Executing SQL " & sQuery, sFuncName, 1)
 
-            ' ExecuteNonQuery must report exactly 1. Otherwise the row stays unmarked, and
+            ' ExecuteNonQuery must report RTN_SUCCESS. Otherwise the row stays unmarked, and
             ' sErrDesc carries whatever that call wrote, not the validation message.
-            If ExecuteNonQuery(sQuery, sErrDesc) <> 1 Then Throw New ArgumentException(sErrDesc)
-            If p_iDebugMode = 1 Then Call WriteToLogFile_Debug("Completed with ERROR", sFuncName, 1)
-            Validation = 0
+            If ExecuteNonQuery(sQuery, sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
+            If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Completed with ERROR", sFuncName, 1)
+            Validation = RTN_ERROR
         End Try
     End Function
 #End Region

@@ -59,8 +59,8 @@ Partial Module modProcess
 
     ''' <summary>
     ''' Posts every staged record in oDv to the company named in row 0, column 1, so all rows must
-    ''' belong to one company. Returns 1 when the loop finishes and 0 on any exception, with
-    ''' sErrDesc set. An empty view fails at oDv(0) and returns 0.
+    ''' belong to one company. Returns RTN_SUCCESS when the loop finishes and RTN_ERROR on any
+    ''' exception, with sErrDesc set. An empty view fails at oDv(0) and returns RTN_ERROR.
     ''' </summary>
     Private Function CategorizeInvoice(ByVal oDv As DataView, ByRef sErrDesc As String) As Long
 
@@ -79,11 +79,11 @@ Partial Module modProcess
         Dim sInvSQl As String
 
         Try
-            If p_iDebugMode = 1 Then WriteToLogFile_Debug("Starting Function", sFuncName, 1)
+            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Starting Function", sFuncName, 1)
             sCompany = oDv(0)(1).ToString().Trim()
-            If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling ConnectToTargetCompany()", sFuncName, 1)
+            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling ConnectToTargetCompany()", sFuncName, 1)
             Console.WriteLine("Connecting Company")
-            If ConnectToTargetCompany(p_oCompany, sCompany, sErrDesc) <> 1 Then Throw New ArgumentException(sErrDesc)
+            If ConnectToTargetCompany(p_oCompany, sCompany, sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
             Console.WriteLine("Company Connection Successful")
 
 
@@ -95,29 +95,29 @@ Partial Module modProcess
                 ' The lookups are loaded once per call into module fields, so they always match
                 ' the company connected above.
                 sInvSQl = "SELECT ""Code"",""Name"",""U_ServiceType"" ""ServiceType"",UPPER(""U_REVCOSTCODE"") ""RevCostCode"" FROM " & p_oCompany.CompanyDB & ".""@AE_ITEMCODEMAPPING"" "
-                If p_iDebugMode = 1 Then WriteToLogFile_Debug("EXECUTING SQL :" & sInvSQl, sFuncName, 1)
+                If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("EXECUTING SQL :" & sInvSQl, sFuncName, 1)
                 dtItemCode = ExecuteQueryReturnDataTable_HANA(sInvSQl, p_oCompany.CompanyDB)
 
                 sInvSQl = "SELECT ""CardCode"" FROM " & p_oCompany.CompanyDB & ".""OCRD"" "
-                If p_iDebugMode = 1 Then WriteToLogFile_Debug("EXECUTING SQL :" & sInvSQl, sFuncName, 1)
+                If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("EXECUTING SQL :" & sInvSQl, sFuncName, 1)
                 dtBP = ExecuteQueryReturnDataTable_HANA(sInvSQl, p_oCompany.CompanyDB)
 
                 sInvSQl = "SELECT * FROM " & p_oCompany.CompanyDB & ".""@AE_MERCHANT_ID"" "
-                If p_iDebugMode = 1 Then WriteToLogFile_Debug("EXECUTING SQL :" & sInvSQl, sFuncName, 1)
+                If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("EXECUTING SQL :" & sInvSQl, sFuncName, 1)
                 dtMerchantId = ExecuteQueryReturnDataTable_HANA(sInvSQl, p_oCompany.CompanyDB)
 
                 ' Only items not marked frozen are loaded.
                 sInvSQl = "SELECT ""ItemCode"",""VatGourpSa"",""VatGroupPu"" FROM " & p_oCompany.CompanyDB & ".""OITM"" WHERE ""frozenFor""='N'"
-                If p_iDebugMode = 1 Then WriteToLogFile_Debug("EXECUTING  SQL :" & sInvSQl, sFuncName, 1)
+                If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("EXECUTING  SQL :" & sInvSQl, sFuncName, 1)
                 dtVatGroup = ExecuteQueryReturnDataTable_HANA(sInvSQl, p_oCompany.CompanyDB)
 
 
                 For iCount = 0 To oDv.Count - 1
 
-                    If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling Validation()", sFuncName, 1)
+                    If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling Validation()", sFuncName, 1)
                     ' Rows that fail validation are skipped without posting. The loop continues,
                     ' and sErrDesc keeps only the latest message.
-                    If Validation(oDv, iCount, sErrDesc) = 1 Then
+                    If Validation(oDv, iCount, sErrDesc) = RTN_SUCCESS Then
 
                         ' Fields are read by fixed column position (0, 2, 3, 51, 54, 68), so the
                         ' staging column order must not change.
@@ -130,7 +130,7 @@ Partial Module modProcess
                         sARInvoiceNo = oDv(iCount).Item("A/R Invoice No").ToString.Trim
                         sARCNNo = oDv(iCount).Item("A/RCN No").ToString.Trim
 
-                        If p_iDebugMode = 1 Then WriteToLogFile_Debug("Processing datas for ID " & sUID, sFuncName, 1)
+                        If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Processing datas for ID " & sUID, sFuncName, 1)
 
                         If sPrintStatus = "" Then
                             Console.WriteLine("Agency is " & sAgency)
@@ -147,7 +147,7 @@ Partial Module modProcess
                         sCostCenter5 = String.Empty
 
                         If sAgCode <> "" Then
-                            If p_iDebugMode = 1 Then WriteToLogFile_Debug("Ag Code is " & sAgCode, sFuncName, 1)
+                            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Ag Code is " & sAgCode, sFuncName, 1)
 
 
                             ' Dimension 5 comes from the record's agency code, matched
@@ -155,12 +155,12 @@ Partial Module modProcess
                             ' literal. If several cost centers match, only the first row returned
                             ' is used.
                             sInvSQl = "SELECT ""PrcCode"" FROM " & p_oCompany.CompanyDB & ".""OPRC"" WHERE UPPER(""U_AGCODE"") = '" & sAgCode.ToUpper().Replace("'", "''") & "' "
-                            If p_iDebugMode = 1 Then WriteToLogFile_Debug("Executing SQL " & sInvSQl, sFuncName, 1)
+                            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Executing SQL " & sInvSQl, sFuncName, 1)
                             oRecordSet.DoQuery(sInvSQl)
                             If oRecordSet.RecordCount > 0 Then
                                 sCostCenter5 = oRecordSet.Fields.Item("PrcCode").Value
                             End If
-                            If p_iDebugMode = 1 Then WriteToLogFile_Debug("Cost center for dim5 is " & sCostCenter5, sFuncName, 1)
+                            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Cost center for dim5 is " & sCostCenter5, sFuncName, 1)
 
 
                             If sCostCenter5 <> "" Then
@@ -170,34 +170,34 @@ Partial Module modProcess
                                 ' dim1. A missing link leaves that level empty, and the next
                                 ' lookup then searches for an empty code.
                                 sInvSQl = "SELECT ""U_DIMENSION_LINK"" FROM " & p_oCompany.CompanyDB & ".""OPRC"" WHERE ""PrcCode"" = '" & sCostCenter5.Replace("'", "''") & "' "
-                                If p_iDebugMode = 1 Then WriteToLogFile_Debug("Executing SQL " & sInvSQl, sFuncName, 1)
+                                If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Executing SQL " & sInvSQl, sFuncName, 1)
                                 oRecordSet.DoQuery(sInvSQl)
                                 If oRecordSet.RecordCount > 0 Then
                                     sCostCenter4 = oRecordSet.Fields.Item("U_DIMENSION_LINK").Value
                                 End If
 
                                 sInvSQl = "SELECT ""U_DIMENSION_LINK"" FROM " & p_oCompany.CompanyDB & ".""OPRC"" WHERE ""PrcCode"" = '" & sCostCenter4.Replace("'", "''") & "' "
-                                If p_iDebugMode = 1 Then WriteToLogFile_Debug("Executing SQL " & sInvSQl, sFuncName, 1)
+                                If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Executing SQL " & sInvSQl, sFuncName, 1)
                                 oRecordSet.DoQuery(sInvSQl)
                                 If oRecordSet.RecordCount > 0 Then
                                     sCostCenter3 = oRecordSet.Fields.Item("U_DIMENSION_LINK").Value
                                 End If
 
                                 sInvSQl = "SELECT ""U_DIMENSION_LINK"" FROM " & p_oCompany.CompanyDB & ".""OPRC"" WHERE ""PrcCode"" = '" & sCostCenter3.Replace("'", "''") & "' "
-                                If p_iDebugMode = 1 Then WriteToLogFile_Debug("Executing SQL " & sInvSQl, sFuncName, 1)
+                                If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Executing SQL " & sInvSQl, sFuncName, 1)
                                 oRecordSet.DoQuery(sInvSQl)
                                 If oRecordSet.RecordCount > 0 Then
                                     sCostCenter2 = oRecordSet.Fields.Item("U_DIMENSION_LINK").Value
                                 End If
                                 sInvSQl = "SELECT ""U_DIMENSION_LINK"" FROM " & p_oCompany.CompanyDB & ".""OPRC"" WHERE ""PrcCode"" = '" & sCostCenter2.Replace("'", "''") & "' "
-                                If p_iDebugMode = 1 Then WriteToLogFile_Debug("Executing SQL " & sInvSQl, sFuncName, 1)
+                                If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Executing SQL " & sInvSQl, sFuncName, 1)
                                 oRecordSet.DoQuery(sInvSQl)
                                 If oRecordSet.RecordCount > 0 Then
                                     sCostCenter = oRecordSet.Fields.Item("U_DIMENSION_LINK").Value
                                 End If
                             End If
                         Else
-                            If p_iDebugMode = 1 Then WriteToLogFile_Debug("Ag Code is null/Not getting Cost Center" & sAgCode, sFuncName, 1)
+                            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Ag Code is null/Not getting Cost Center" & sAgCode, sFuncName, 1)
                         End If
 
                         ' IMMI has two passes. A record with no print status and no A/R invoice
@@ -206,41 +206,41 @@ Partial Module modProcess
                         ' note. Any other combination is skipped.
                         If sAgency = "IMMI" Then
                             If sPrintStatus = "" And sARInvNo = "" Then
-                                If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling CreateARinvoice followed by CreateAPInvoice", sFuncName, 1)
+                                If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling CreateARinvoice followed by CreateAPInvoice", sFuncName, 1)
 
-                                If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling StartTransaction()", sFuncName, 1)
+                                If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling StartTransaction()", sFuncName, 1)
                                 ' A failure to start the transaction throws. The catch block then
-                                ' attempts a rollback and returns 0 for the whole batch.
-                                If StartTransaction(sErrDesc) <> 1 Then Throw New ArgumentException(sErrDesc)
+                                ' attempts a rollback and returns RTN_ERROR for the whole batch.
+                                If StartTransaction(sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
                                 ' The A/R invoice is posted first, and an A/P failure rolls it
                                 ' back too, so both documents post or neither does.
-                                If CreateARInvoice(oDv, iCount, sErrDesc) = 0 Then
-                                    If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling RollbackTransaction()", sFuncName, 1)
-                                    If RollbackTransaction(sErrDesc) <> 1 Then Throw New ArgumentException(sErrDesc)
-                                ElseIf CreateAPInvoice_IMMI(oDv, iCount, sPrintStatus, sErrDesc) = 0 Then
-                                    If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling ", sFuncName, 1)
-                                    If RollbackTransaction(sErrDesc) <> 1 Then Throw New ArgumentException(sErrDesc)
+                                If CreateARInvoice(oDv, iCount, sErrDesc) = RTN_ERROR Then
+                                    If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling RollbackTransaction()", sFuncName, 1)
+                                    If RollbackTransaction(sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
+                                ElseIf CreateAPInvoice_IMMI(oDv, iCount, sPrintStatus, sErrDesc) = RTN_ERROR Then
+                                    If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling ", sFuncName, 1)
+                                    If RollbackTransaction(sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
                                 Else
-                                    If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling CommitTransaction()", sFuncName, 1)
-                                    If CommitTransaction(sErrDesc) <> 1 Then Throw New ArgumentException(sErrDesc)
+                                    If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling CommitTransaction()", sFuncName, 1)
+                                    If CommitTransaction(sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
                                 End If
                             ElseIf sPrintStatus.ToUpper = "SUCCESS" And Not sARInvNo = "" Then
 
                                 ' Only a record whose earlier print was confirmed as SUCCESS
                                 ' reaches this pass, since it needs the existing A/R invoice
                                 ' number.
-                                If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling StartTransaction()", sFuncName, 1)
-                                If StartTransaction(sErrDesc) <> 1 Then Throw New ArgumentException(sErrDesc)
+                                If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling StartTransaction()", sFuncName, 1)
+                                If StartTransaction(sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
 
-                                If CreateAPInvoice_Second(oDv, iCount, sErrDesc) = 0 Then
-                                    If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling RollbackTransaction()", sFuncName, 1)
-                                    If RollbackTransaction(sErrDesc) <> 1 Then Throw New ArgumentException(sErrDesc)
-                                ElseIf CreateCreditNote(oDv, iCount, sErrDesc) = 0 Then
-                                    If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling RollbackTransaction()", sFuncName, 1)
-                                    If RollbackTransaction(sErrDesc) <> 1 Then Throw New ArgumentException(sErrDesc)
+                                If CreateAPInvoice_Second(oDv, iCount, sErrDesc) = RTN_ERROR Then
+                                    If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling RollbackTransaction()", sFuncName, 1)
+                                    If RollbackTransaction(sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
+                                ElseIf CreateCreditNote(oDv, iCount, sErrDesc) = RTN_ERROR Then
+                                    If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling RollbackTransaction()", sFuncName, 1)
+                                    If RollbackTransaction(sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
                                 Else
-                                    If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling CommitTransaction()", sFuncName, 1)
-                                    If CommitTransaction(sErrDesc) <> 1 Then Throw New ArgumentException(sErrDesc)
+                                    If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling CommitTransaction()", sFuncName, 1)
+                                    If CommitTransaction(sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
                                 End If
                             End If
                         ElseIf sAgency = "JPJ" Then
@@ -250,43 +250,43 @@ Partial Module modProcess
                             ' recorded. Otherwise it is skipped.
                             If sARInvoiceNo <> "" Then
                                 If sSource = "RTXTM" And sARCNNo = "" Then
-                                    If CreateARCreditNote(oDv, iCount, sErrDesc) = 0 Then
-                                        If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling RollbackTransaction()", sFuncName, 1)
-                                        If RollbackTransaction(sErrDesc) <> 1 Then Throw New ArgumentException(sErrDesc)
+                                    If CreateARCreditNote(oDv, iCount, sErrDesc) = RTN_ERROR Then
+                                        If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling RollbackTransaction()", sFuncName, 1)
+                                        If RollbackTransaction(sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
                                     End If
                                 End If
                             Else
-                                If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling CreateARinvoice followed by CreateAPInvoice", sFuncName, 1)
+                                If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling CreateARinvoice followed by CreateAPInvoice", sFuncName, 1)
 
-                                If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling StartTransaction()", sFuncName, 1)
-                                If StartTransaction(sErrDesc) <> 1 Then Throw New ArgumentException(sErrDesc)
-                                If CreateARInvoice(oDv, iCount, sErrDesc) = 0 Then
-                                    If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling RollbackTransaction()", sFuncName, 1)
-                                    If RollbackTransaction(sErrDesc) <> 1 Then Throw New ArgumentException(sErrDesc)
-                                ElseIf CreateAPInvoice(oDv, iCount, sErrDesc) = 0 Then
-                                    If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling RollbackTransaction()", sFuncName, 1)
-                                    If RollbackTransaction(sErrDesc) <> 1 Then Throw New ArgumentException(sErrDesc)
+                                If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling StartTransaction()", sFuncName, 1)
+                                If StartTransaction(sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
+                                If CreateARInvoice(oDv, iCount, sErrDesc) = RTN_ERROR Then
+                                    If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling RollbackTransaction()", sFuncName, 1)
+                                    If RollbackTransaction(sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
+                                ElseIf CreateAPInvoice(oDv, iCount, sErrDesc) = RTN_ERROR Then
+                                    If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling RollbackTransaction()", sFuncName, 1)
+                                    If RollbackTransaction(sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
                                 Else
-                                    If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling CommitTransaction()", sFuncName, 1)
-                                    If CommitTransaction(sErrDesc) <> 1 Then Throw New ArgumentException(sErrDesc)
+                                    If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling CommitTransaction()", sFuncName, 1)
+                                    If CommitTransaction(sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
                                 End If
                             End If
                         Else
                             ' Every other agency always gets the A/R and A/P pair, whatever its
                             ' print status or existing numbers.
-                            If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling CreateARinvoice followed by CreateAPInvoice", sFuncName, 1)
+                            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling CreateARinvoice followed by CreateAPInvoice", sFuncName, 1)
 
-                            If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling StartTransaction()", sFuncName, 1)
-                            If StartTransaction(sErrDesc) <> 1 Then Throw New ArgumentException(sErrDesc)
-                            If CreateARInvoice(oDv, iCount, sErrDesc) = 0 Then
-                                If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling RollbackTransaction()", sFuncName, 1)
-                                If RollbackTransaction(sErrDesc) <> 1 Then Throw New ArgumentException(sErrDesc)
-                            ElseIf CreateAPInvoice(oDv, iCount, sErrDesc) = 0 Then
-                                If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling RollbackTransaction()", sFuncName, 1)
-                                If RollbackTransaction(sErrDesc) <> 1 Then Throw New ArgumentException(sErrDesc)
+                            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling StartTransaction()", sFuncName, 1)
+                            If StartTransaction(sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
+                            If CreateARInvoice(oDv, iCount, sErrDesc) = RTN_ERROR Then
+                                If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling RollbackTransaction()", sFuncName, 1)
+                                If RollbackTransaction(sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
+                            ElseIf CreateAPInvoice(oDv, iCount, sErrDesc) = RTN_ERROR Then
+                                If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling RollbackTransaction()", sFuncName, 1)
+                                If RollbackTransaction(sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
                             Else
-                                If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling CommitTransaction()", sFuncName, 1)
-                                If CommitTransaction(sErrDesc) <> 1 Then Throw New ArgumentException(sErrDesc)
+                                If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling CommitTransaction()", sFuncName, 1)
+                                If CommitTransaction(sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
                             End If
                         End If
 
@@ -300,19 +300,19 @@ Partial Module modProcess
             p_oCompany.Disconnect()
             Console.WriteLine("Company disconnected successfully")
 
-            If p_iDebugMode = 1 Then WriteToLogFile_Debug("Completed with SUCCESS", sFuncName, 1)
-            CategorizeInvoice = 1
+            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Completed with SUCCESS", sFuncName, 1)
+            CategorizeInvoice = RTN_SUCCESS
 
         Catch ex As Exception
             sErrDesc = ex.Message
             WriteToLogFile(sErrDesc, sFuncName, 1)
 
-            If p_iDebugMode = 1 Then WriteToLogFile_Debug("Calling RollbackTransaction()", sFuncName, 1)
-            ' A failed rollback here throws out of the function instead of returning 0.
-            If RollbackTransaction(sErrDesc) <> 1 Then Throw New ArgumentException(sErrDesc)
+            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Calling RollbackTransaction()", sFuncName, 1)
+            ' A failed rollback here throws out of the function instead of returning RTN_ERROR.
+            If RollbackTransaction(sErrDesc) <> RTN_SUCCESS Then Throw New ArgumentException(sErrDesc)
 
-            If p_iDebugMode = 1 Then WriteToLogFile_Debug("Completed with ERROR", sFuncName, 1)
-            CategorizeInvoice = 0
+            If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Completed with ERROR", sFuncName, 1)
+            CategorizeInvoice = RTN_ERROR
         End Try
 
     End Function

@@ -11,7 +11,7 @@ Partial Module modProcess
 
         Dim sFuncName As String = "CreateARInvoice"
         Dim lRetCode As Long
-        Dim sAgency As String = String.Empty
+        Dim sPaymentType As String = String.Empty
         Dim sMerchantId As String = String.Empty
         Dim sCardCode As String = String.Empty
         Dim sCompCode As String
@@ -19,7 +19,7 @@ Partial Module modProcess
         Dim sId As String = String.Empty
         Dim iCount As Integer
         Dim bIsDocCreate As Boolean
-        Dim iErrCode As Integer
+        Dim iDocEntry As Integer
         Dim iDocNum As Integer
         Dim oARInvoice As SAPbobsCOM.Documents = Nothing
         Dim oRs As SAPbobsCOM.Recordset = Nothing
@@ -31,7 +31,7 @@ Partial Module modProcess
         Dim dEservice_Amt As Double
         Dim sItemRem As String = String.Empty
         Dim sEServiceTaxCode As String
-        Dim sTransType As String = String.Empty
+        Dim sAgency As String = String.Empty
 
         Try
             If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Starting function", sFuncName)
@@ -65,13 +65,13 @@ Partial Module modProcess
 
             oARInvoice = p_oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oInvoices)
 
-            ' Column positions in oDv are fixed: 1 company code, 2 transaction type, 3 service
-            ' type, 24 merchant id, 25 agency. Amounts are in columns 6 to 23, 52 and 53, and the
+            ' Column positions in oDv are fixed: 1 company code, 2 agency, 3 service type,
+            ' 24 merchant id, 25 payment type. Amounts are in columns 6 to 23, 52 and 53, and the
             ' user fields start at column 26. A change in column order shifts every mapping below.
-            sTransType = oDv.Item(iLine).Item(2).ToString().Trim()
+            sAgency = oDv.Item(iLine).Item(2).ToString().Trim()
             sServiceType = oDv.Item(iLine).Item(3).ToString().Trim()
             sMerchantId = oDv.Item(iLine).Item(24).ToString().Trim()
-            sAgency = oDv.Item(iLine).Item(25).ToString().Trim
+            sPaymentType = oDv.Item(iLine).Item(25).ToString().Trim
             sCompCode = oDv.Item(iLine).Item(1).ToString.Trim
             If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Service Type is " & sServiceType, sFuncName)
 
@@ -180,9 +180,8 @@ Partial Module modProcess
             ' and are handled with the invoice lines.
             If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Assigning UDF fields", sFuncName)
 
-            ' Column 25 was already read into sAgency. The same value is stored as the payment
-            ' type and, when it reads PENALTY in any letter case, overrides the account on every
-            ' line.
+            ' Column 25 was already read into sPaymentType. The same value is stored here and,
+            ' when it reads PENALTY in any letter case, overrides the account on every line.
             If oDv.Item(iLine).Item(25).ToString().Trim() <> String.Empty Then
                 oARInvoice.UserFields.Fields.Item("U_AE_PAYMENTTYPE").Value = oDv.Item(iLine).Item(25).ToString().Trim()
             End If
@@ -417,7 +416,7 @@ Partial Module modProcess
 
                     ' The PENALTY override applies only to company codes SELLEBEX and EGSB. For any
                     ' other company code no AccountCode is set on the line.
-                    If UCase(sAgency) = "PENALTY" Then
+                    If UCase(sPaymentType) = "PENALTY" Then
                         If sCompCode = "SELLEBEX" Then
                             oARInvoice.Lines.AccountCode = "41010221"
                         ElseIf sCompCode = "EGSB" Then
@@ -475,7 +474,7 @@ Partial Module modProcess
                 End Try
 
                 ' For JPJ rows of service type BOOKING, the GST column is ignored entirely.
-                If sTransType.ToUpper = "JPJ" And sServiceType.ToUpper = "BOOKING" Then
+                If sAgency.ToUpper = "JPJ" And sServiceType.ToUpper = "BOOKING" Then
                 Else
                     'Line for GST Amount
                     If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("Code for GST amount column", sFuncName)
@@ -524,7 +523,7 @@ Partial Module modProcess
                                 oARInvoice.Lines.Quantity = 1
                                 oARInvoice.Lines.UnitPrice = dEservice_Amt
 
-                                If UCase(sAgency) = "PENALTY" Then
+                                If UCase(sPaymentType) = "PENALTY" Then
                                     If sCompCode = "SELLEBEX" Then
                                         oARInvoice.Lines.AccountCode = "41010221"
                                     ElseIf sCompCode = "EGSB" Then
@@ -603,7 +602,7 @@ Partial Module modProcess
                     oARInvoice.Lines.Quantity = 1
                     oARInvoice.Lines.UnitPrice = oDv.Item(iLine).Item(9).ToString().Trim()
 
-                    If UCase(sAgency) = "PENALTY" Then
+                    If UCase(sPaymentType) = "PENALTY" Then
                         If sCompCode = "SELLEBEX" Then
                             oARInvoice.Lines.AccountCode = "41010221"
                         ElseIf sCompCode = "EGSB" Then
@@ -671,7 +670,7 @@ Partial Module modProcess
                     oARInvoice.Lines.ItemCode = sItemCode
                     oARInvoice.Lines.Quantity = 1
                     oARInvoice.Lines.UnitPrice = oDv.Item(iLine).Item(10).ToString().Trim()
-                    If UCase(sAgency) = "PENALTY" Then
+                    If UCase(sPaymentType) = "PENALTY" Then
                         If sCompCode = "SELLEBEX" Then
                             oARInvoice.Lines.AccountCode = "41010221"
                         ElseIf sCompCode = "EGSB" Then
@@ -739,7 +738,7 @@ Partial Module modProcess
                     oARInvoice.Lines.ItemCode = sItemCode
                     oARInvoice.Lines.Quantity = 1
                     oARInvoice.Lines.UnitPrice = oDv.Item(iLine).Item(11).ToString().Trim()
-                    If UCase(sAgency) = "PENALTY" Then
+                    If UCase(sPaymentType) = "PENALTY" Then
                         If sCompCode = "SELLEBEX" Then
                             oARInvoice.Lines.AccountCode = "41010221"
                         ElseIf sCompCode = "EGSB" Then
@@ -807,7 +806,7 @@ Partial Module modProcess
                     oARInvoice.Lines.ItemCode = sItemCode
                     oARInvoice.Lines.Quantity = 1
                     oARInvoice.Lines.UnitPrice = oDv.Item(iLine).Item(12).ToString().Trim()
-                    If UCase(sAgency) = "PENALTY" Then
+                    If UCase(sPaymentType) = "PENALTY" Then
                         If sCompCode = "SELLEBEX" Then
                             oARInvoice.Lines.AccountCode = "41010221"
                         ElseIf sCompCode = "EGSB" Then
@@ -884,7 +883,7 @@ Partial Module modProcess
                     oARInvoice.Lines.ItemCode = sItemCode
                     oARInvoice.Lines.Quantity = 1
                     oARInvoice.Lines.UnitPrice = oDv.Item(iLine).Item(13).ToString().Trim()
-                    If UCase(sAgency) = "PENALTY" Then
+                    If UCase(sPaymentType) = "PENALTY" Then
                         If sCompCode = "SELLEBEX" Then
                             oARInvoice.Lines.AccountCode = "41010221"
                         ElseIf sCompCode = "EGSB" Then
@@ -950,7 +949,7 @@ Partial Module modProcess
                     oARInvoice.Lines.ItemCode = sItemCode
                     oARInvoice.Lines.Quantity = 1
                     oARInvoice.Lines.UnitPrice = oDv.Item(iLine).Item(14).ToString().Trim()
-                    If UCase(sAgency) = "PENALTY" Then
+                    If UCase(sPaymentType) = "PENALTY" Then
                         If sCompCode = "SELLEBEX" Then
                             oARInvoice.Lines.AccountCode = "41010221"
                         ElseIf sCompCode = "EGSB" Then
@@ -1012,7 +1011,7 @@ Partial Module modProcess
                     ' to the generic AGENCY_AMOUNT row. sItemRem must hold this key until the
                     ' lookup in each branch.
                     sItemRem = "agency_amount" & "-" & sServiceType
-                    If sTransType.ToUpper = "JPJ" And sServiceType.ToUpper = "JPJSUMMONS" Then
+                    If sAgency.ToUpper = "JPJ" And sServiceType.ToUpper = "JPJSUMMONS" Then
 
                         ' Column 15 is used when positive, otherwise column 6 when positive. With
                         ' 15 = 30 and 6 = 25 the line gets 30, and with 15 = -5 and 6 = 25 it gets
@@ -1064,7 +1063,7 @@ Partial Module modProcess
                         oARInvoice.Lines.Quantity = 1
                         oARInvoice.Lines.UnitPrice = dLineAmount
 
-                        If UCase(sAgency) = "PENALTY" Then
+                        If UCase(sPaymentType) = "PENALTY" Then
                             If sCompCode = "SELLEBEX" Then
                                 oARInvoice.Lines.AccountCode = "41010221"
                             ElseIf sCompCode = "EGSB" Then
@@ -1116,7 +1115,7 @@ Partial Module modProcess
                             ' come from any column.
                             oARInvoice.Lines.UnitPrice = 2
 
-                            If UCase(sAgency) = "PENALTY" Then
+                            If UCase(sPaymentType) = "PENALTY" Then
                                 If sCompCode = "SELLEBEX" Then
                                     oARInvoice.Lines.AccountCode = "41010221"
                                 ElseIf sCompCode = "EGSB" Then
@@ -1136,7 +1135,7 @@ Partial Module modProcess
 
                         End If
 
-                    ElseIf sTransType.ToUpper = "JPJ" And sServiceType.ToUpper = "LDL" Then
+                    ElseIf sAgency.ToUpper = "JPJ" And sServiceType.ToUpper = "LDL" Then
                         ' For LDL the price is column 15 as parsed. Only dimension 1 is set, from
                         ' sBookingCostCenter.
                         If iCount > 1 Then
@@ -1173,7 +1172,7 @@ Partial Module modProcess
                         ' the GST value from column 8.
                         oARInvoice.Lines.UnitPrice = dInput_Taxval
 
-                        If UCase(sAgency) = "PENALTY" Then
+                        If UCase(sPaymentType) = "PENALTY" Then
                             If sCompCode = "SELLEBEX" Then
                                 oARInvoice.Lines.AccountCode = "41010221"
                             ElseIf sCompCode = "EGSB" Then
@@ -1187,7 +1186,7 @@ Partial Module modProcess
                             oARInvoice.Lines.CostingCode = p_oCompDef.sBookingCostCenter
                         End If
                         iCount = iCount + 1
-                    ElseIf sTransType.ToUpper = "JPJ" And sServiceType.ToUpper = "JPN" Then
+                    ElseIf sAgency.ToUpper = "JPJ" And sServiceType.ToUpper = "JPN" Then
                         ' JPN uses the same choice between columns 15 and 6 as JPJSUMMONS, but it
                         ' has no zero check, so with neither positive the line posts at 0. Its
                         ' cost centres are always dimensions 1 to 5.
@@ -1229,7 +1228,7 @@ Partial Module modProcess
                         oARInvoice.Lines.Quantity = 1
                         oARInvoice.Lines.UnitPrice = dLineAmount
 
-                        If UCase(sAgency) = "PENALTY" Then
+                        If UCase(sPaymentType) = "PENALTY" Then
                             If sCompCode = "SELLEBEX" Then
                                 oARInvoice.Lines.AccountCode = "41010221"
                             ElseIf sCompCode = "EGSB" Then
@@ -1295,7 +1294,7 @@ Partial Module modProcess
                         oARInvoice.Lines.Quantity = 1
                         oARInvoice.Lines.UnitPrice = oDv.Item(iLine).Item(15).ToString().Trim()
 
-                        If UCase(sAgency) = "PENALTY" Then
+                        If UCase(sPaymentType) = "PENALTY" Then
                             If sCompCode = "SELLEBEX" Then
                                 oARInvoice.Lines.AccountCode = "41010221"
                             ElseIf sCompCode = "EGSB" Then
@@ -1377,7 +1376,7 @@ Partial Module modProcess
 
                     oARInvoice.Lines.Quantity = 1
                     oARInvoice.Lines.UnitPrice = oDv.Item(iLine).Item(16).ToString().Trim()
-                    If UCase(sAgency) = "PENALTY" Then
+                    If UCase(sPaymentType) = "PENALTY" Then
                         If sCompCode = "SELLEBEX" Then
                             oARInvoice.Lines.AccountCode = "41010221"
                         ElseIf sCompCode = "EGSB" Then
@@ -1424,7 +1423,7 @@ Partial Module modProcess
                     sItemRem = "levifee_amount" & "-" & sServiceType
                     ' IMMI is compared as written, without ToUpper, unlike the JPJ checks. Both
                     ' branches build the same line and differ only in their log text.
-                    If sTransType = "IMMI" Then
+                    If sAgency = "IMMI" Then
                         If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("PRocessing data for LEVIFEE Amount and IMMI Agency", sFuncName)
                         If iCount > 1 Then
                             oARInvoice.Lines.Add()
@@ -1459,7 +1458,7 @@ Partial Module modProcess
                         oARInvoice.Lines.Quantity = 1
                         oARInvoice.Lines.UnitPrice = oDv.Item(iLine).Item(17).ToString().Trim()
 
-                        If UCase(sAgency) = "PENALTY" Then
+                        If UCase(sPaymentType) = "PENALTY" Then
                             If sCompCode = "SELLEBEX" Then
                                 oARInvoice.Lines.AccountCode = "41010221"
                             ElseIf sCompCode = "EGSB" Then
@@ -1531,7 +1530,7 @@ Partial Module modProcess
                         oARInvoice.Lines.Quantity = 1
                         oARInvoice.Lines.UnitPrice = oDv.Item(iLine).Item(17).ToString().Trim()
 
-                        If UCase(sAgency) = "PENALTY" Then
+                        If UCase(sPaymentType) = "PENALTY" Then
                             If sCompCode = "SELLEBEX" Then
                                 oARInvoice.Lines.AccountCode = "41010221"
                             ElseIf sCompCode = "EGSB" Then
@@ -1601,7 +1600,7 @@ Partial Module modProcess
 
                     oARInvoice.Lines.Quantity = 1
                     oARInvoice.Lines.UnitPrice = oDv.Item(iLine).Item(18).ToString().Trim()
-                    If UCase(sAgency) = "PENALTY" Then
+                    If UCase(sPaymentType) = "PENALTY" Then
                         If sCompCode = "SELLEBEX" Then
                             oARInvoice.Lines.AccountCode = "41010221"
                         ElseIf sCompCode = "EGSB" Then
@@ -1681,7 +1680,7 @@ Partial Module modProcess
 
                     oARInvoice.Lines.Quantity = 1
                     oARInvoice.Lines.UnitPrice = oDv.Item(iLine).Item(19).ToString().Trim()
-                    If UCase(sAgency) = "PENALTY" Then
+                    If UCase(sPaymentType) = "PENALTY" Then
                         If sCompCode = "SELLEBEX" Then
                             oARInvoice.Lines.AccountCode = "41010221"
                         ElseIf sCompCode = "EGSB" Then
@@ -1758,7 +1757,7 @@ Partial Module modProcess
                     oARInvoice.Lines.ItemCode = sItemCode
                     oARInvoice.Lines.Quantity = 1
                     oARInvoice.Lines.UnitPrice = oDv.Item(iLine).Item(20).ToString().Trim()
-                    If UCase(sAgency) = "PENALTY" Then
+                    If UCase(sPaymentType) = "PENALTY" Then
                         If sCompCode = "SELLEBEX" Then
                             oARInvoice.Lines.AccountCode = "41010221"
                         ElseIf sCompCode = "EGSB" Then
@@ -1836,7 +1835,7 @@ Partial Module modProcess
 
                     oARInvoice.Lines.Quantity = 1
                     oARInvoice.Lines.UnitPrice = oDv.Item(iLine).Item(21).ToString().Trim()
-                    If UCase(sAgency) = "PENALTY" Then
+                    If UCase(sPaymentType) = "PENALTY" Then
                         If sCompCode = "SELLEBEX" Then
                             oARInvoice.Lines.AccountCode = "41010221"
                         ElseIf sCompCode = "EGSB" Then
@@ -1905,7 +1904,7 @@ Partial Module modProcess
 
                     oARInvoice.Lines.Quantity = 1
                     oARInvoice.Lines.UnitPrice = oDv.Item(iLine).Item(22).ToString().Trim()
-                    If UCase(sAgency) = "PENALTY" Then
+                    If UCase(sPaymentType) = "PENALTY" Then
                         If sCompCode = "SELLEBEX" Then
                             oARInvoice.Lines.AccountCode = "41010221"
                         ElseIf sCompCode = "EGSB" Then
@@ -1984,7 +1983,7 @@ Partial Module modProcess
 
                     oARInvoice.Lines.Quantity = 1
                     oARInvoice.Lines.UnitPrice = oDv.Item(iLine).Item(23).ToString().Trim()
-                    If UCase(sAgency) = "PENALTY" Then
+                    If UCase(sPaymentType) = "PENALTY" Then
                         If sCompCode = "SELLEBEX" Then
                             oARInvoice.Lines.AccountCode = "41010221"
                         ElseIf sCompCode = "EGSB" Then
@@ -2064,7 +2063,7 @@ Partial Module modProcess
 
                     oARInvoice.Lines.Quantity = 1
                     oARInvoice.Lines.UnitPrice = oDv.Item(iLine).Item(52).ToString().Trim()
-                    If UCase(sAgency) = "PENALTY" Then
+                    If UCase(sPaymentType) = "PENALTY" Then
                         If sCompCode = "SELLEBEX" Then
                             oARInvoice.Lines.AccountCode = "41010221"
                         ElseIf sCompCode = "EGSB" Then
@@ -2143,7 +2142,7 @@ Partial Module modProcess
 
                     oARInvoice.Lines.Quantity = 1
                     oARInvoice.Lines.UnitPrice = oDv.Item(iLine).Item(53).ToString().Trim()
-                    If UCase(sAgency) = "PENALTY" Then
+                    If UCase(sPaymentType) = "PENALTY" Then
                         If sCompCode = "SELLEBEX" Then
                             oARInvoice.Lines.AccountCode = "41010221"
                         ElseIf sCompCode = "EGSB" Then
@@ -2200,11 +2199,10 @@ Partial Module modProcess
                     Throw New ArgumentException(sErrDesc)
                 Else
                     If p_iDebugMode = DEBUG_ON Then WriteToLogFile_Debug("A/R invoice created successfully", sFuncName)
-                    ' iErrCode holds the new DocEntry here, not an error code.
-                    iErrCode = p_oCompany.GetNewObjectKey()
+                    iDocEntry = p_oCompany.GetNewObjectKey()
                     ' The source row is stamped with DocNum, which is a different number from
                     ' DocEntry. When the lookup returns no row, iDocNum stays 0 and 0 is written.
-                    sSql = "SELECT ""DocNum"" FROM ""OINV"" WHERE ""DocEntry"" = '" & iErrCode & "'"
+                    sSql = "SELECT ""DocNum"" FROM ""OINV"" WHERE ""DocEntry"" = '" & iDocEntry & "'"
                     oRs = p_oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                     oRs.DoQuery(sSql)
                     If oRs.RecordCount > 0 Then

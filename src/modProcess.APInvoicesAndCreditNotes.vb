@@ -79,7 +79,7 @@ Partial Module modProcess
         Dim iLoop As Integer
         Dim sFuncName As String = "CreateCreditNote"
         Dim sHeaderID As String = String.Empty
-        Dim iIncoming As Integer
+        Dim iDocEntry As Integer
         Dim oRs As SAPbobsCOM.Recordset = Nothing
         Dim sSQL As String = String.Empty
 
@@ -213,10 +213,10 @@ Partial Module modProcess
                     oDoc.Lines.CostingCode4 = oRs.Fields.Item("OcrCode4").Value
                     oDoc.Lines.CostingCode5 = oRs.Fields.Item("OcrCode5").Value
 
-                    ' Base type 18 is the A/P invoice object, so with BaseEntry and BaseLine each
-                    ' credit note line is copied from and linked to its matching invoice line
-                    ' rather than standing alone.
-                    oDoc.Lines.BaseType = 18
+                    ' With the A/P invoice as base type, BaseEntry and BaseLine, each credit note
+                    ' line is copied from and linked to its matching invoice line rather than
+                    ' standing alone.
+                    oDoc.Lines.BaseType = SAPbobsCOM.BoObjectTypes.oPurchaseInvoices
                     oDoc.Lines.BaseEntry = oRs.Fields.Item("DocEntry").Value
                     oDoc.Lines.BaseLine = oRs.Fields.Item("LineNum").Value
 
@@ -239,25 +239,25 @@ Partial Module modProcess
                     Throw New ArgumentException(sErrDesc)
                 Else
                     If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Credit Note created successfully", sFuncName)
-                    Dim sCreditNoNo As Integer
+                    Dim iCreditNoteNo As Integer
                     Dim oRsDocNum As SAPbobsCOM.Recordset
                     ' GetNewObjectCode gives the DocEntry key, not the DocNum the user sees, so
                     ' ORPC is queried for the number. If no row comes back, 0 is written as the
                     ' credit note number.
-                    p_oCompany.GetNewObjectCode(iIncoming)
-                    sSQL = "SELECT ""DocNum"" FROM ""ORPC"" WHERE ""DocEntry"" = '" & iIncoming & "'"
+                    p_oCompany.GetNewObjectCode(iDocEntry)
+                    sSQL = "SELECT ""DocNum"" FROM ""ORPC"" WHERE ""DocEntry"" = '" & iDocEntry & "'"
 
                     oRsDocNum = p_oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
                     oRsDocNum.DoQuery(sSQL)
 
                     If oRsDocNum.RecordCount > 0 Then
-                        sCreditNoNo = oRsDocNum.Fields.Item("DocNum").Value
+                        iCreditNoteNo = oRsDocNum.Fields.Item("DocNum").Value
                     End If
                     If System.Runtime.InteropServices.Marshal.IsComObject(oRsDocNum) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRsDocNum)
-                    Console.WriteLine("Credit Note Created successfully :: " & sCreditNoNo)
+                    Console.WriteLine("Credit Note Created successfully :: " & iCreditNoteNo)
                     sSQL = "UPDATE public." & p_oCompDef.sTableLoad & _
-                            "  SET ""Credit Note No"" = '" & sCreditNoNo & "'," & _
+                            "  SET ""Credit Note No"" = '" & iCreditNoteNo & "'," & _
                             "  SyncDate = NOW(),Status = 'SUCCESS',""Error Message"" = NULL WHERE ID = '" & sHeaderID.Replace("'", "''") & "'"
 
                     If p_iDebugMode = DEBUG_ON Then Call WriteToLogFile_Debug("Executing SQL " & sSQL, sFuncName)
@@ -456,8 +456,7 @@ Partial Module modProcess
                 oCreditNote.Lines.CostingCode3 = oRow("OcrCode3").ToString
                 oCreditNote.Lines.CostingCode4 = oRow("OcrCode4").ToString
                 oCreditNote.Lines.CostingCode5 = oRow("OcrCode5").ToString
-                ' Base type 13 is the A/R invoice object.
-                oCreditNote.Lines.BaseType = 13
+                oCreditNote.Lines.BaseType = SAPbobsCOM.BoObjectTypes.oInvoices
                 oCreditNote.Lines.BaseEntry = oRow("DocEntry")
                 oCreditNote.Lines.BaseLine = oRow("LineNum")
             Next
